@@ -26,9 +26,8 @@ Namespace Boatrace
             ' Zero or negative concurrency is clamped to 1.
             _inflight = New SemaphoreSlim(Math.Max(1, maxConcurrency), Math.Max(1, maxConcurrency))
             If handler Is Nothing Then
-                handler = New SocketsHttpHandler() With {
-                    .AutomaticDecompression = DecompressionMethods.All,
-                    .PooledConnectionLifetime = TimeSpan.FromMinutes(5)
+                handler = New HttpClientHandler() With {
+                    .AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
                 }
             End If
             ' The HttpClient takes ownership of the handler, including one passed in, and disposes
@@ -63,12 +62,12 @@ Namespace Boatrace
         Public Function GetRacerPhotoAsync(toban As String, ct As Threading.CancellationToken) As Task(Of Byte()) Implements IRacerDataSource.GetRacerPhotoAsync
             Return SendAsync(
                 BoatraceUrls.RacerPhoto(toban),
-                Function(c, t) c.ReadAsByteArrayAsync(t),
+                Function(c, t) c.ReadAsByteArrayAsync(),
                 ct)
         End Function
 
         Public Function GetHtmlAsync(url As String, ct As Threading.CancellationToken) As Task(Of String)
-            Return SendAsync(url, Function(c, t) c.ReadAsStringAsync(t), ct)
+            Return SendAsync(url, Function(c, t) c.ReadAsStringAsync(), ct)
         End Function
 
         ''' <summary>
@@ -172,15 +171,14 @@ Namespace Boatrace
                         ' Runs before the status check, so error responses still feed the clock;
                         ' sentUtc and the receive time bracket the server Date header.
                         Clock.Observe(response.Headers.Date, sentUtc, DateTime.UtcNow)
-                        If response.StatusCode = HttpStatusCode.TooManyRequests OrElse
+                        If response.StatusCode = CType(429, HttpStatusCode) OrElse
                            CInt(response.StatusCode) >= 500 Then
                             ' Server-side overload gets a longer pause (5 s, 10 s, 15 s).
                             ' PushBackStarts also delays every other caller's next request, not
                             ' just this retry.
                             backoff = TimeSpan.FromSeconds(5 * attempt)
                             PushBackStarts(backoff)
-                            Throw New HttpRequestException($"HTTP {CInt(response.StatusCode)}",
-                                Nothing, response.StatusCode)
+                            Throw New HttpRequestException($"HTTP {CInt(response.StatusCode)}")
                         End If
                         response.EnsureSuccessStatusCode()
                         Return Await read(response.Content, ct).ConfigureAwait(False)

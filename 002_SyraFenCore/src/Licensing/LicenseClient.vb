@@ -2,32 +2,6 @@ Imports System.Net.Http
 Imports System.Text.Json
 
 Namespace Licensing
-    ''' <summary>ライセンスサーバーの応答（アプリは status が「ok」のときだけ起動する）。</summary>
-    Public Class LicenseResponse
-        Public Property Status As String = ""
-        Public Property Kind As String = ""          ' "license" | "trial"
-        Public Property ExpiresUntil As String = ""  ' yyyy-MM-dd
-        Public Property Today As String = ""
-        Public Property Message As String = ""       ' サーバが返す利用者向けメッセージ
-    End Class
-
-    ''' <summary>ライセンスの保存状態（JSONに永続化する）。</summary>
-    Public Class LicenseSettings
-        Public Property LastStatus As String = "ok"
-        Public Property LastKind As String = ""
-        Public Property LastExpires As String = ""   ' yyyy-MM-dd
-        Public Property LastCheckedAt As Date = Date.MinValue
-    End Class
-
-    Public Structure LicenseDecision
-        Public Allowed As Boolean
-        Public IsTrial As Boolean
-        Public Expires As Date?
-        Public FromCache As Boolean   ' 通信失敗（オフライン猶予）で通した場合
-        Public Status As String
-        Public Message As String      ' 起動不可時にダイアログへ出す文言
-    End Structure
-
     ''' <summary>ライセンスチェック通信と判定ロジック（WinForms非依存・テスト対象）。</summary>
     Public Module LicenseClient
         Public Const DefaultUrl As String = "https://licensing.example/boat/api/license.php"
@@ -156,7 +130,7 @@ Namespace Licensing
 
                     ' A non-success status throws instead of returning a parsed response.
                     resp.EnsureSuccessStatusCode()
-                    Dim json = Await resp.Content.ReadAsStringAsync(ct).ConfigureAwait(False)
+                    Dim json = Await resp.Content.ReadAsStringAsync().ConfigureAwait(False)
                     Return Parse(json)
                 End Using
             End Using

@@ -1,14 +1,4 @@
 Namespace Models
-    Public Enum BetType
-        Trifecta
-        Trio
-        Exacta
-        Quinella
-        QuinellaPlace
-        Win
-        Place
-    End Enum
-
     Public Module BetTypeInfo
         Public ReadOnly AllBetTypes As IReadOnlyList(Of BetType) = {
             BetType.Trifecta, BetType.Trio, BetType.Exacta, BetType.Quinella, BetType.QuinellaPlace,

@@ -6,12 +6,6 @@ Imports SyraFen.Core.Models
 
 Namespace Monitoring
 
-    Public Enum MonitorLogLevel
-        Info
-        Warning
-        [Error]
-    End Enum
-
     Public Class MonitorLogEventArgs
         Inherits EventArgs
         Public Property Time As DateTime
@@ -298,7 +292,6 @@ Namespace Monitoring
 
         Private Async Function RunAsync(ct As CancellationToken) As Task
             Log(MonitorLogLevel.Info, $"{RaceDate:yyyy/MM/dd} のオッズ監視を開始しました。")
-            Using timer As New PeriodicTimer(TimeSpan.FromSeconds(1))
                 Do
                     Try
                         Await TickAsync(ct).ConfigureAwait(False)
@@ -309,12 +302,11 @@ Namespace Monitoring
                     End Try
 
                     Try
-                        If Not Await timer.WaitForNextTickAsync(ct).ConfigureAwait(False) Then Exit Do
+                        Await Task.Delay(TimeSpan.FromSeconds(1), ct).ConfigureAwait(False)
                     Catch ex As OperationCanceledException
                         Exit Do
                     End Try
                 Loop
-            End Using
             Log(MonitorLogLevel.Info, "オッズ監視を停止しました。")
         End Function
 

@@ -99,7 +99,7 @@ Namespace Purchase
             Dim pageOrder = PageOrderIndex(BetType)
             ' LINQ OrderBy is stable, so combinations missing from the page index keep their
             ' expansion order among themselves after all indexed ones.
-            Return result.OrderBy(Function(c) pageOrder.GetValueOrDefault(c, Integer.MaxValue)).ToList()
+            Return result.OrderBy(Function(c) If(pageOrder.ContainsKey(c), pageOrder(c), Integer.MaxValue)).ToList()
         End Function
 
         ''' <summary>

@@ -118,10 +118,10 @@ Namespace Purchase
             ' triggers a later reload.
             _stamps(day) = current
             If IO.File.Exists(p) Then
-                For Each line In IO.File.ReadAllLines(p, CsvUtil.Utf8Bom)
-                    If String.IsNullOrWhiteSpace(line) Then Continue For
+                For Each jsonLine In IO.File.ReadAllLines(p, CsvUtil.Utf8Bom)
+                    If String.IsNullOrWhiteSpace(jsonLine) Then Continue For
                     Try
-                        Dim entry = JsonSerializer.Deserialize(Of LedgerEntry)(line, JsonOptions)
+                        Dim entry = JsonSerializer.Deserialize(Of LedgerEntry)(jsonLine, JsonOptions)
                         If entry IsNot Nothing Then bucket(entry.OrderId) = entry
                     Catch ex As JsonException
                         ' 不正行は読み飛ばす

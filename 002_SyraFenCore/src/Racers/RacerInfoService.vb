@@ -146,7 +146,7 @@ Namespace Racers
 
                 ' ディスクキャッシュがまだ新鮮なら使う
                 If IO.File.Exists(diskPath) AndAlso Date.Now - IO.File.GetLastWriteTime(diskPath) < PhotoMaxAge Then
-                    data = Await IO.File.ReadAllBytesAsync(diskPath).ConfigureAwait(False)
+                    data = Await Task.Run(Function() IO.File.ReadAllBytes(diskPath)).ConfigureAwait(False)
                 Else
                     ' なければ（または鮮度切れなら）サイトから取る
                     data = Await _source.GetRacerPhotoAsync(toban, Threading.CancellationToken.None).ConfigureAwait(False)
@@ -156,7 +156,7 @@ Namespace Racers
                             IO.Directory.CreateDirectory(_photoDir)
                             ' Writing the file resets its last write time and starts a new 30-day
                             ' window.
-                            Await IO.File.WriteAllBytesAsync(diskPath, data).ConfigureAwait(False)
+                            Await Task.Run(Sub() IO.File.WriteAllBytes(diskPath, data)).ConfigureAwait(False)
                         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
                             ' ディスクへの保存失敗は致命的でない（表示はできている）ので続行
                         End Try

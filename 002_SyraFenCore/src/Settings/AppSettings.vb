@@ -118,7 +118,8 @@ Namespace Settings
             ' Writing to a temp file first means a failed write leaves the existing settings file
             ' untouched.
             File.WriteAllText(tmp, JsonSerializer.Serialize(settings, JsonOptions))
-            File.Move(tmp, path, True)
+            File.Copy(tmp, path, True)
+            File.Delete(tmp)
         End Sub
 
     End Module

@@ -33,7 +33,11 @@ Namespace Updates
             Dim url = $"{baseUrl}{sep}t={DateTime.UtcNow.Ticks}"
             ' Network errors, non-success HTTP status and cancellation reach the caller as
             ' exceptions.
-            Dim json = Await http.GetStringAsync(url, ct).ConfigureAwait(False)
+            Dim json As String
+            Using resp = Await http.GetAsync(url, ct).ConfigureAwait(False)
+                resp.EnsureSuccessStatusCode()
+                json = Await resp.Content.ReadAsStringAsync().ConfigureAwait(False)
+            End Using
             Dim manifest = UpdateManifest.Parse(json)
             Return New UpdateCheckResult(manifest, currentVersion)
         End Function
