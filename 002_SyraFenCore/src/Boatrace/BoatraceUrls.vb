@@ -6,7 +6,17 @@ Namespace Boatrace
     ''' 各公式ページパス名は OddsPageInfo が唯一の真実なので、ここでは組み立てに徹する。
     ''' </summary>
     Public Module BoatraceUrls
-        Public Const BaseUrl As String = "https://www.boatrace.jp"
+        Public Const DefaultBaseUrl As String = "https://www.boatrace.jp"
+        Public Const BaseUrlVariable As String = "SYRAFEN_BOATRACE_URL"
+
+        ''' <summary>サイトの URL。環境変数で上書き可（テスト時）</summary>
+        Public ReadOnly Property BaseUrl As String
+            Get
+                Dim url = Environment.GetEnvironmentVariable(BaseUrlVariable)
+                If String.IsNullOrWhiteSpace(url) Then Return DefaultBaseUrl
+                Return url.Trim().TrimEnd("/"c)
+            End Get
+        End Property
 
         ''' <summary>
         ''' Indexed directly by jcd 1 to 24. The empty entry at index 0 lets jcd be used as the
