@@ -23,6 +23,9 @@ Public NotInheritable Class RaceSite
     ''' <summary>Time of day that today's race 6 at the first venue closes; the others spread around it.</summary>
     Public Property Anchor As TimeSpan
 
+    ''' <summary>How often the odds move.</summary>
+    Public Property TickSeconds As Integer = 30
+
     Public Sub New()
         Dim t = Jst.Now.TimeOfDay
         t = TimeSpan.FromMinutes(Math.Floor(t.TotalMinutes / 10) * 10)
@@ -84,7 +87,7 @@ Public NotInheritable Class RaceSite
 
     ''' <summary>Each boat's chance to win at a moment: the inside lanes and A1 racers are stronger, and it drifts every 30 seconds.</summary>
     Private Function Strengths(race As RaceKey, at As Date) As Double()
-        Dim tick = Math.Floor((at - race.RaceDate).TotalSeconds / 30)
+        Dim tick = Math.Floor((at - race.RaceDate).TotalSeconds / TickSeconds)
         Dim w(6) As Double
         For b = 1 To 6
             Dim t = Toban(race, b)
@@ -191,7 +194,7 @@ Public NotInheritable Class RaceSite
         Dim dl = Deadline(race)
         Dim closed = now >= dl
         Dim at = If(closed, dl, now)
-        Dim updated = race.RaceDate.AddSeconds(Math.Floor((at - race.RaceDate).TotalSeconds / 30) * 30)
+        Dim updated = race.RaceDate.AddSeconds(Math.Floor((at - race.RaceDate).TotalSeconds / TickSeconds) * TickSeconds)
         sb.Append(If(closed, "<p class=""tab4_time"">締切時オッズ</p>", $"<p class=""tab4_refreshText"">オッズ更新時間 {Clock(updated)}</p>"))
         sb.Append("<table><tr><td>締切予定時刻</td>")
         For r = 1 To 12

@@ -1,0 +1,35 @@
+Imports StandIns
+
+''' <summary>The stand-ins of stubs/, started once for the whole test run on a free port of 127.0.0.1.</summary>
+Public Module StandIn
+
+    Private ReadOnly _server As New Lazy(Of Server)(
+        Function()
+            Dim s = Server.Start(0)
+            Environment.SetEnvironmentVariable("SYRAFEN_BOATRACE_URL", s.BaseUrl)
+            Return s
+        End Function)
+
+    Public ReadOnly Property Site As Server
+        Get
+            Return _server.Value
+        End Get
+    End Property
+
+    Public ReadOnly Property Today As Date
+        Get
+            Return DateTime.UtcNow.AddHours(9).Date
+        End Get
+    End Property
+
+    ''' <summary>Waits until the condition holds, up to the given seconds.</summary>
+    Public Async Function WaitUntil(condition As Func(Of Boolean), seconds As Integer) As Task(Of Boolean)
+        Dim until = DateTime.UtcNow.AddSeconds(seconds)
+        While Not condition()
+            If DateTime.UtcNow > until Then Return False
+            Await Task.Delay(100)
+        End While
+        Return True
+    End Function
+
+End Module
