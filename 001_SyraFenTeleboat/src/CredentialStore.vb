@@ -70,10 +70,11 @@ Public Module CredentialStore
             File.WriteAllBytes(tmp, protectedBytes)
             ' Writing to .tmp and then moving over the old file means Load never sees a
             ' half-written file. The overwrite replaces any earlier credentials.
-            File.Move(tmp, FilePath, overwrite:=True)
+            File.Copy(tmp, FilePath, True)
+            File.Delete(tmp)
         Finally
             ' 平文 JSON は処理後ただちに破棄する（暗証番号・パスワードを常駐させない）。
-            Array.Clear(plain)
+            Array.Clear(plain, 0, plain.Length)
         End Try
     End Sub
 
@@ -91,7 +92,7 @@ Public Module CredentialStore
         Try
             Return JsonSerializer.Deserialize(Of TeleboatCredentials)(plain)
         Finally
-            Array.Clear(plain)
+            Array.Clear(plain, 0, plain.Length)
         End Try
     End Function
 

@@ -105,7 +105,7 @@ Public NotInheritable Class TeleboatBetAssistant
         ' count that differs from expectedCount still falls through to ErrorHuman.
         If accepted AndAlso (r.AcceptedCount = 0 OrElse r.AcceptedCount = expectedCount) Then
             Return New BetPrepareResult With {
-                .Status = LedgerStatus.Purchased, .TotalYen = r.ConfirmTotalYen,
+                .Status = LedgerStatus.Confirmed, .TotalYen = r.ConfirmTotalYen,
                 .ReceiptNo = r.ContractNo, .Message = summary}
         End If
 
@@ -117,7 +117,7 @@ Public NotInheritable Class TeleboatBetAssistant
         ' ErrorHuman keeps the receipt number and confirm total so the user can check the
         ' purchase; nothing re-votes automatically.
         Return New BetPrepareResult With {
-            .Status = LedgerStatus.ErrorHuman, .TotalYen = r.ConfirmTotalYen,
+            .Status = LedgerStatus.Unknown, .TotalYen = r.ConfirmTotalYen,
             .ReceiptNo = r.ContractNo, .Message = $"注文どおりに成立しませんでした: {summary}／入れた点数 {expectedCount}件" &
                 If(shortfalls.Count > 0, $"／成立しなかった: {String.Join(" ", shortfalls)}", "") &
                 "（テレボートの照会で確かめてください）"}
@@ -131,15 +131,15 @@ Public NotInheritable Class TeleboatBetAssistant
         ' Fails before touching the browser.
         If cred Is Nothing OrElse Not cred.IsComplete Then
             Return New BetPrepareResult With {
-                .Status = LedgerStatus.ErrorCommunication,
+                .Status = LedgerStatus.Failed,
                 .Message = "テレボートのログイン情報が保存されていません（テレボート接続の画面で保存してください）"}
         End If
 
         Dim note As String = ""
         ' Downgrades the mode silently. The note then replaces the usual Entered message.
-        If mode <> VoteMode.StopBeforeFinal AndAlso Not cred.HasVotePassword Then
+        If mode <> VoteMode.PrepareOnly AndAlso Not cred.HasVotePassword Then
             ' 投票用パスワード未保存なら最後の「投票する」は自動で押せない。
-            mode = VoteMode.StopBeforeFinal
+            mode = VoteMode.PrepareOnly
             note = "投票用パスワードが保存されていないため、投票内容確認の画面で止めました" &
                 "（テレボート接続の画面で保存すると、投票まで自動で行います）。"
         End If
@@ -149,14 +149,14 @@ Public NotInheritable Class TeleboatBetAssistant
         Try
             Dim confirm = Await _browser.VoteAsync(cred, orders, mode, ct).ConfigureAwait(False)
             Select Case mode
-                Case VoteMode.StopBeforeFinal
+                Case VoteMode.PrepareOnly
                     Return New BetPrepareResult With {
-                        .Status = LedgerStatus.Entered, .TotalYen = confirm.ConfirmTotalYen,
+                        .Status = LedgerStatus.Prepared, .TotalYen = confirm.ConfirmTotalYen,
                         .Message = If(note <> "", note,
                             $"入力済み（合計 {confirm.ConfirmTotalYen:#,0}円・投票はテレボートの画面で）")}
-                Case VoteMode.DryRunAtConfirm
+                Case VoteMode.DryRun
                     Return New BetPrepareResult With {
-                        .Status = LedgerStatus.Verified, .TotalYen = confirm.ConfirmTotalYen,
+                        .Status = LedgerStatus.DryRun, .TotalYen = confirm.ConfirmTotalYen,
                         .Message = $"動作確認: 購入金額と投票用パスワードまで入れて、「投票する」は押していません（合計 {confirm.ConfirmTotalYen:#,0}円）"}
                 ' Any other mode presses the vote button, so the outcome comes from the read-back
                 ' counts.
@@ -165,7 +165,7 @@ Public NotInheritable Class TeleboatBetAssistant
             End Select
         Catch ex As TeleboatBetException
             Return New BetPrepareResult With {
-                .Status = If(ex.SubmittedVote, LedgerStatus.ErrorHuman, LedgerStatus.ErrorCommunication),
+                .Status = If(ex.SubmittedVote, LedgerStatus.Unknown, LedgerStatus.Failed),
                 .Message = ex.Message &
                     If(ex.SubmittedVote, "（買えたかどうかを、テレボートの照会（契約一覧）で確かめてください）", "")}
         End Try

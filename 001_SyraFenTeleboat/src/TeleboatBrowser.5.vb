@@ -56,7 +56,7 @@ Partial Public NotInheritable Class TeleboatBrowser
             Throw New TeleboatBetException("買い目がありません。", False)
         End If
         ' Every mode except DontVote needs the vote password.
-        If mode <> VoteMode.DontVote AndAlso Not cred.HasVotePassword Then
+        If mode <> VoteMode.PrepareOnly AndAlso Not cred.HasVotePassword Then
             Throw New TeleboatBetException("投票用パスワードが保存されていません。", False)
         End If
         ' 購入操作は操作中ロックをかけ、画面に触れない常時監視と重ならないようにします。
@@ -73,15 +73,15 @@ Partial Public NotInheritable Class TeleboatBrowser
                 End If
                 result.ConfirmTotalYen = Await PrepareBetsCoreAsync(orders, ct)
                 Select Case mode
-                    Case VoteMode.DontVote
+                    Case VoteMode.PrepareOnly
                         ' 動作確認モード：金額確認画面に移って合計を読むところまで。投票は上げません。
-                    Case VoteMode.ConfirmPassword
+                    Case VoteMode.DryRun
                         ' パスワード入力確認モード：金額確認画面の「投票用パスワード」欄まで入れ、最後に欄を空に戻します。
                         Await FillConfirmFormAsync(VotePage, result.ConfirmTotalYen, cred.VotePassword)
                         Log($"[動作確認] 購入金額（{result.ConfirmTotalYen:#,0}円）と投票用パスワードまで入れました。「投票する」は押しません。", False)
                         ' Empties the password field again so it does not stay filled.
                         Await VotePage.Locator("#betconfForm input#pass", Nothing).FillAsync("", Nothing)
-                    Case VoteMode.Execute
+                    Case VoteMode.Submit
                         ' Passes the total combination count. For example, orders with 3 and 2
                         ' combinations give 5.
                         Dim submitted As TeleboatBetResult = Await SubmitConfirmAsync(VotePage, result.ConfirmTotalYen, cred.VotePassword, orders.Sum(Function(o) o.Combinations.Count), ct)
@@ -118,7 +118,7 @@ Partial Public NotInheritable Class TeleboatBrowser
             ' モードによって性質が異なります。
             '   実行 → ブラウザを閉じる。
             '   確認のみ、パスワードまで入力 → 画面を元に戻して前面に出す。
-            If mode = VoteMode.Execute Then
+            If mode = VoteMode.Submit Then
                 Await CloseAsync()
             Else
                 Await RestoreAsync()

@@ -42,7 +42,7 @@ Partial Public NotInheritable Class TeleboatBrowser
         Dim popup = page.Locator("#errorPop #ok, #errorPop #close").First
         Try
             Await popup.WaitForAsync(New LocatorWaitForOptions With {.State = WaitForSelectorState.Visible, .Timeout = 10000})
-        Catch ex As Microsoft.Playwright.TimeoutException
+        Catch ex As System.TimeoutException
             Throw New TeleboatBetException("「投票する」を押しても、確認のポップアップが出ませんでした（投票はしていません）。", ex, False)
         End Try
 

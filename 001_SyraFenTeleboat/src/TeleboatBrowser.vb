@@ -7,7 +7,17 @@ Imports SyraFen.Core.Models
 Partial Public NotInheritable Class TeleboatBrowser
     Implements IAsyncDisposable
 
-    Public Const LoginUrl As String = "https://ib.mbrace.or.jp/"
+    Public Const DefaultLoginUrl As String = "https://ib.mbrace.or.jp/"
+    Public Const LoginUrlVariable As String = "SYRAFEN_TELEBOAT_URL"
+
+    ''' <summary>ログイン画面の URL。環境変数で上書き可（テスト時）</summary>
+    Public Shared ReadOnly Property LoginUrl As String
+        Get
+            Dim url = Environment.GetEnvironmentVariable(LoginUrlVariable)
+            If String.IsNullOrWhiteSpace(url) Then Return DefaultLoginUrl
+            Return url.Trim()
+        End Get
+    End Property
 
     Private _playwright As IPlaywright
     Private _context As IBrowserContext
@@ -61,6 +71,7 @@ Partial Public NotInheritable Class TeleboatBrowser
         Return RunExclusiveAsync(Async Function()
                                      Dim snap As New TeleboatAccountSnapshot()
                                      snap.Balance = Await ReadBalanceCoreAsync(cred)
+                                     snap.LoggedIn = IsLoggedIn
                                      If includeContracts Then snap.Contracts = Await ParseContractsCoreAsync()
                                      Return snap
                                  End Function)
@@ -104,10 +115,10 @@ Partial Public NotInheritable Class TeleboatBrowser
     ''' </summary>
     Private Shared Function KachishikiCode(bt As BetType) As Integer
         Select Case bt
-            Case BetType.Wide : Return 1
+            Case BetType.QuinellaPlace : Return 1
             Case BetType.Quinella : Return 2
-            Case BetType.ExactaFormation : Return 3
-            Case BetType.TrioFormation : Return 4
+            Case BetType.Exacta : Return 3
+            Case BetType.Trio : Return 4
             Case BetType.Trifecta : Return 5
             Case BetType.Win : Return 6
             Case BetType.Place : Return 7

@@ -7,6 +7,7 @@ Module Program
         Dim server = StandIns.Server.Start(port)
         Console.WriteLine($"stand-ins listening on {server.BaseUrl}")
         Console.WriteLine($"  SYRAFEN_BOATRACE_URL={server.BaseUrl}")
+        Console.WriteLine($"  SYRAFEN_TELEBOAT_URL={server.BaseUrl}{BettingSite.Prefix}/")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
 

@@ -253,6 +253,13 @@ Public NotInheritable Class RaceSite
         Return r
     End Function
 
+    ''' <summary>What a ticket of these bets pays back once the race is decided (0 before, or when none hit).</summary>
+    Public Function PayoutFor(race As RaceKey, bets As IEnumerable(Of (BetType, String, Integer))) As Integer
+        If Not IsDecided(race, Jst.Now) Then Return 0
+        Dim won = Payouts(race)
+        Return bets.Sum(Function(b) won.Where(Function(w) w.Item1 = b.Item1 AndAlso w.Item2 = b.Item2).Sum(Function(w) w.Item3 * b.Item3 \ 100))
+    End Function
+
     Private Function PayoutList(day As Date, now As Date) As String
         Dim sb As New StringBuilder("<html><body><div class=""table1""><table>")
         For Each jcd In Venues(day)

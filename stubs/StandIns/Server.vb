@@ -39,6 +39,7 @@ Public NotInheritable Class Server
     Private ReadOnly _listener As TcpListener
     Public ReadOnly Property BaseUrl As String
     Public ReadOnly Property RaceSite As New RaceSite()
+    Public ReadOnly Property BettingSite As New BettingSite(RaceSite)
 
     Private Sub New(port As Integer)
         _listener = New TcpListener(IPAddress.Loopback, port)
@@ -145,6 +146,7 @@ Public NotInheritable Class Server
         If req.Path.StartsWith("/owpc/") OrElse req.Path.StartsWith("/racerphoto/") Then
             Return RaceSite.Handle(req.Path, req.Query, Jst.Now)
         End If
+        If req.Path.StartsWith(BettingSite.Prefix & "/") Then Return BettingSite.Handle(req)
         Return Reply.Html("<html><body>not found</body></html>", 404)
     End Function
 

@@ -7,6 +7,7 @@ Public Module StandIn
         Function()
             Dim s = Server.Start(0)
             Environment.SetEnvironmentVariable("SYRAFEN_BOATRACE_URL", s.BaseUrl)
+            Environment.SetEnvironmentVariable("SYRAFEN_TELEBOAT_URL", s.BaseUrl & BettingSite.Prefix & "/")
             Return s
         End Function)
 
