@@ -182,10 +182,10 @@ Friend NotInheritable Class BuyTicketForm
         Dim bannerText As String
         Dim buttonText As String
         Select Case _purchase.Mode
-            Case VoteMode.Vote
+            Case VoteMode.Submit
                 bannerText = "「投票する」を押すと、テレボートに自動でログインして買い目を入れ、投票の確定（購入金額・投票用パスワード・「投票する」・確認の「OK」）まで行います。実際に購入します。結果（成立・要確認・失敗）はメイン画面のログと「購入記録」に残ります。（投票用パスワードを保存していなければ、投票内容確認の画面で止めます）"
                 buttonText = "投票する（実際に購入）"
-            Case VoteMode.Verify
+            Case VoteMode.DryRun
                 bannerText = "【動作確認モード】「投票する」を押すと、テレボートで購入金額と投票用パスワードまで入れて、「投票する」は押さずに止めます。お金は使いません（設定の「テレボートでの購入」で切り替えられます）。"
                 buttonText = "投票する（動作確認）"
             Case Else
@@ -399,7 +399,7 @@ Friend NotInheritable Class BuyTicketForm
         ' Switching type or method first moves the current orders to the pending list, if they
         ' could be added. The text is then cleared under _building so no recalculation runs
         ' with the old type.
-        If SelectedBetType <> bt OrElse SelectedMethod <> BetMethod.Specific Then
+        If SelectedBetType <> bt OrElse SelectedMethod <> BetMethod.Normal Then
             If _orders.Count > 0 AndAlso _addToListButton.Enabled Then
                 switchNote = $"（入力中だった{BetTypeInfo.DisplayName(SelectedBetType)}の買い目は「追加済みの買い目」に移しました）"
                 AddCurrentToPendingList()
@@ -409,7 +409,7 @@ Friend NotInheritable Class BuyTicketForm
             _betTypeChoice.SelectIndex(_betTypeChoice.IndexOf(bt))
             _building = False
             OnBetTypeChanged()
-            Dim specificIndex = _methodChoice.IndexOf(BetMethod.Specific)
+            Dim specificIndex = _methodChoice.IndexOf(BetMethod.Normal)
             If specificIndex >= 0 Then _methodChoice.SelectIndex(specificIndex)
         End If
 
@@ -513,7 +513,7 @@ Friend NotInheritable Class BuyTicketForm
     Private ReadOnly Property SelectedMethod As BetMethod
         Get
             ' Falls back to Specific while no method button is selected.
-            Return If(_methodChoice.HasSelection, _methodChoice.SelectedValue, BetMethod.Specific)
+            Return If(_methodChoice.HasSelection, _methodChoice.SelectedValue, BetMethod.Normal)
         End Get
     End Property
 
@@ -529,12 +529,12 @@ Friend NotInheritable Class BuyTicketForm
         _methodChoice.Clear()
         If boats = 1 Then
             _methodChoice.Add("艇を選ぶ", BetMethod.Box)
-            _methodChoice.Add("組番を入力", BetMethod.Specific)
+            _methodChoice.Add("組番を入力", BetMethod.Normal)
         Else
-            _methodChoice.Add("フォーメーション", BetMethod.Group)
-            _methodChoice.Add("ながし", BetMethod.Axis)
+            _methodChoice.Add("フォーメーション", BetMethod.Formation)
+            _methodChoice.Add("ながし", BetMethod.Wheel)
             _methodChoice.Add("ボックス", BetMethod.Box)
-            _methodChoice.Add("組番を入力", BetMethod.Specific)
+            _methodChoice.Add("組番を入力", BetMethod.Normal)
         End If
         Dim index = _methodChoice.IndexOf(keep)
         ' Box means "pick single boats" for one-boat types and "all permutations" for
@@ -571,7 +571,7 @@ Friend NotInheritable Class BuyTicketForm
         Dim typeName = BetTypeInfo.DisplayName(bt)
 
         Select Case SelectedMethod
-            Case BetMethod.Specific
+            Case BetMethod.Normal
                 _hint.Text = $"組番を空白・改行で区切って入力します（例：{ExampleCombos(bt)}）。" &
                     If(boats = 1, "",
                        If(BetTypeInfo.IsOrdered(bt), "着順どおりに「-」で区切るか「123」と続けて書きます。",
@@ -591,7 +591,7 @@ Friend NotInheritable Class BuyTicketForm
                     AddRow(RowRole.Box, 0, 0, "ボックス", radio:=False)
                 End If
 
-            Case BetMethod.Group
+            Case BetMethod.Formation
                 Dim label = BetSelection.FormationLabels(bt)
                 _hint.Text = If(BetTypeInfo.IsOrdered(bt),
                                 "着ごとに艇を押します（何艇でも）。「全」でその着の6艇すべてを選びます（もう一度押すと外します）。同じ艇が2つの着に入る並びは自動で除きます。1点だけ買うときは、着ごとに1艇ずつ押します。",
@@ -601,7 +601,7 @@ Friend NotInheritable Class BuyTicketForm
                     AddRow(RowRole.Group, i, 0, label(i), radio:=False)
                 Next
 
-            Case BetMethod.Axis
+            Case BetMethod.Wheel
                 If BetTypeInfo.IsOrdered(bt) Then
                     _hint.Text = "軸の着を選び、その着に置く艇と相手を押します。「全」で軸以外の艇をすべて相手にします" &
                                  $"（例：1着 軸① 相手「全」→ {If(boats = 3, "1-全-全", "1-全")}）。マルチにすると軸と相手の着順を問いません。"
@@ -638,10 +638,10 @@ Friend NotInheritable Class BuyTicketForm
     Private Shared Function FormationExample(bt As BetType) As String
         Select Case bt
             ' 1-全-全 covers 5 second places × 4 third places = 20 combinations.
-            Case BetType.Trifecta_3T : Return "1着①・2着「全」・3着「全」→ 1-全-全（20点）"
+            Case BetType.Trifecta : Return "1着①・2着「全」・3着「全」→ 1-全-全（20点）"
             ' 1=全=全 picks 2 of the other 5 boats, which is 10 combinations.
-            Case BetType.Trio_3T : Return "1組目①・2組目「全」・3組目「全」→ 1=全=全（10点）"
-            Case BetType.Exacta_2T : Return "1着①・2着「全」→ 1-全（5点）"
+            Case BetType.Trio : Return "1組目①・2組目「全」・3組目「全」→ 1=全=全（10点）"
+            Case BetType.Exacta : Return "1着①・2着「全」→ 1-全（5点）"
             Case Else : Return "1組目①・2組目「全」→ 1=全（5点）"
         End Select
     End Function
@@ -884,7 +884,7 @@ Friend NotInheritable Class BuyTicketForm
         Dim sel As New BetSelection With {.BetType = SelectedBetType, .Method = SelectedMethod}
         _inputProblems = New List(Of String)
         Select Case sel.Method
-            Case BetMethod.Specific
+            Case BetMethod.Normal
                 Dim parsed = BetSelection.ParseText(sel.BetType, _textBox.Text)
                 sel.Combinations.AddRange(parsed.Combinations)
                 For Each entry In parsed.Amounts
@@ -893,11 +893,11 @@ Friend NotInheritable Class BuyTicketForm
                 _inputProblems.AddRange(parsed.Errors)
             Case BetMethod.Box
                 sel.BoxBoats.AddRange(Selected(RowRole.Box))
-            Case BetMethod.Group
+            Case BetMethod.Formation
                 sel.First.AddRange(Selected(RowRole.Group, 0))
                 sel.Second.AddRange(Selected(RowRole.Group, 1))
                 sel.Third.AddRange(Selected(RowRole.Group, 2))
-            Case BetMethod.Axis
+            Case BetMethod.Wheel
                 If BetTypeInfo.IsOrdered(sel.BetType) Then
                     sel.Multi = _multi.Checked
                     Dim parts = _rows.Where(Function(r) r.Role = RowRole.Axis) _
@@ -1054,7 +1054,7 @@ Friend NotInheritable Class BuyTicketForm
             _payoutLine.Text = "この券種のオッズはまだ取得していません（オッズ表でこの券種を表示すると取得します）。"
             _payoutLine.ForeColor = Theme.DimColor
         Else
-            Dim timeText = If(snapshot.State = OddsPageState.Closing,
+            Dim timeText = If(snapshot.State = OddsPageState.Final,
                               "締切時オッズ", $"{snapshot.FetchedAt:HH:mm:ss} 取得のオッズ")
             Dim line = $"的中時の払戻（{timeText}）: "
             If payouts.Count = 0 Then
@@ -1114,7 +1114,7 @@ Friend NotInheritable Class BuyTicketForm
 
         ' Lists only this race's entries that may have been voted or were input only.
         Dim entries = _ledger.Entries(_raceKey.RaceDate).
-            Where(Function(e) e.Race = _raceKey.ToString AndAlso (e.MayBeVoted OrElse e.Status = LedgerStatus.InputOnly)).
+            Where(Function(e) e.Race = _raceKey.ToString AndAlso (e.MayBeVoted OrElse e.Status = LedgerStatus.Prepared)).
             ToList()
         Dim recordItem As String
         If entries.Count = 0 Then
@@ -1178,10 +1178,10 @@ Friend NotInheritable Class BuyTicketForm
 
     Private Shared Function StatusName(status As LedgerStatus) As String
         Select Case status
-            Case LedgerStatus.Voted : Return "成立"
+            Case LedgerStatus.Confirmed : Return "成立"
             Case LedgerStatus.Unknown : Return "要確認"
-            Case LedgerStatus.Verified : Return "動作確認"
-            Case LedgerStatus.InputOnly : Return "入力のみ"
+            Case LedgerStatus.DryRun : Return "動作確認"
+            Case LedgerStatus.Prepared : Return "入力のみ"
             Case LedgerStatus.Failed : Return "失敗"
             Case Else : Return status.ToString()
         End Select
@@ -1190,10 +1190,10 @@ Friend NotInheritable Class BuyTicketForm
     Private Async Function PlaceAsync() As Task
         Dim orders = AllOrders()
         If orders.Count = 0 Then Return
-        Dim actionName = If(_purchase.Mode = VoteMode.Input, "テレボートに入力", "テレボートで投票")
+        Dim actionName = If(_purchase.Mode = VoteMode.PrepareOnly, "テレボートに入力", "テレボートで投票")
 
         ' Confirmation is asked only in Vote mode, and Cancel is the default button.
-        If _purchase.Mode = VoteMode.Vote Then
+        If _purchase.Mode = VoteMode.Submit Then
             Dim totalCount = orders.Sum(Function(o) o.Combinations.Count)
             Dim totalYen = orders.Sum(Function(o) o.TotalYenLong)
             If MessageBox.Show(Me,
@@ -1243,7 +1243,7 @@ Friend NotInheritable Class BuyTicketForm
                                     "テレボートの照会（契約一覧）で確かめてください（同じ買い目は、もう一度は買いません）。" &
                                     Environment.NewLine & Environment.NewLine & message,
                                     actionName, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                Case LedgerStatus.Verified
+                Case LedgerStatus.DryRun
                     MessageBox.Show(Me, $"{_raceKey.DisplayName}" & Environment.NewLine & message &
                                     Environment.NewLine & "テレボートの画面で、入った買い目と金額を確かめてください。",
                                     actionName, MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -1413,10 +1413,10 @@ Friend NotInheritable Class BuyTicketForm
 
     Private Shared Function ExampleCombos(bt As BetType) As String
         Select Case bt
-            Case BetType.Trifecta_3T : Return "1-2-3 1-3-2"
-            Case BetType.Trio_3T : Return "1=2=3 1=2=4"
-            Case BetType.Exacta_2T : Return "1-2 2-1"
-            Case BetType.Quinella_2T, BetType.QuinellaPlace_2Ren : Return "1=2 1=3"
+            Case BetType.Trifecta : Return "1-2-3 1-3-2"
+            Case BetType.Trio : Return "1=2=3 1=2=4"
+            Case BetType.Exacta : Return "1-2 2-1"
+            Case BetType.Quinella, BetType.QuinellaPlace : Return "1=2 1=3"
             Case Else : Return "1 3"
         End Select
     End Function

@@ -54,8 +54,8 @@ Friend NotInheritable Class LicenseForm
         ' Typed letters become upper case, but the key is still normalised before each check.
         _keyBox.CharacterCasing = CharacterCasing.Upper
         _keyBox.Text = settings.License.Key
-        _keyBox.PlaceholderText = "OEB-XXXX-XXXX-XXXX-XXXX"
         content.Controls.Add(_keyBox)
+        content.Controls.Add(New Label With {.Text = "OEB-XXXX-XXXX-XXXX-XXXX", .AutoSize = True, .ForeColor = Theme.FaintColor, .Font = Theme.SmallFont})
         _checkButton.Text = "確認する"
         _checkButton.AutoSize = True
         _checkButton.MinimumSize = New Drawing.Size(120, 34)

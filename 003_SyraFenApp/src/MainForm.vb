@@ -611,7 +611,7 @@ Partial Friend NotInheritable Class MainForm
 
     ' 前回のウィンドウの位置・大きさを戻す（どの画面にも掛からない位置なら既定のまま）。
     Private Sub RestoreWindowBounds()
-        Dim parts = _settings.Ui.WindowBounds.Split(","c, StringSplitOptions.None)
+        Dim parts = _settings.Ui.WindowBounds.Split({","c}, StringSplitOptions.None)
         If parts.Length = 4 Then
             Dim values(3) As Integer
             If Enumerable.Range(0, 4).All(Function(i) Integer.TryParse(parts(i), values(i))) Then
@@ -983,7 +983,7 @@ Partial Friend NotInheritable Class MainForm
                        If Not _hideFinished.Checked Then Return True
                        ' A finished race, or one whose deadline passed more than a minute ago, is
                        ' hidden. For a 15:00 deadline it disappears after 15:01.
-                       Return r.Status <> RaceSaleStatus.Finished AndAlso r.Deadline.AddMinutes(1) > now
+                       Return r.Status <> RaceSaleStatus.Closed AndAlso r.Deadline.AddMinutes(1) > now
                    End Function) _
             .ToList()
     End Function
@@ -1009,7 +1009,7 @@ Partial Friend NotInheritable Class MainForm
         ElseIf Not _monitor.IsInitialLoadComplete Then
             Return
         End If
-        Dim nextRace = VisibleRaces(now).Where(Function(r) r.Deadline > now AndAlso r.Status <> RaceSaleStatus.Finished).OrderBy(Function(r) r.Deadline).FirstOrDefault()
+        Dim nextRace = VisibleRaces(now).Where(Function(r) r.Deadline > now AndAlso r.Status <> RaceSaleStatus.Closed).OrderBy(Function(r) r.Deadline).FirstOrDefault()
         ' Nothing to do when the next race is already the selected one. This keeps SelectRace and
         ' the list refresh from running every tick.
         If nextRace Is Nothing OrElse (_selectedRace IsNot Nothing AndAlso nextRace.Key = _selectedRace.Value) Then Return
@@ -1089,7 +1089,7 @@ Partial Friend NotInheritable Class MainForm
         Dim race = _monitor.GetRace(key)
         ' The racer strip always receives the win and place odds, whatever bet-type tab is
         ' selected.
-        _racerStrip.SetData(race, _racerInfo.GetRaceCard(key), store.Latest(key, BetType.TanshoWaku), store.Latest(key, BetType.FukushoWaku))
+        _racerStrip.SetData(race, _racerInfo.GetRaceCard(key), store.Latest(key, BetType.Win), store.Latest(key, BetType.Place))
 
         Dim latest = store.Latest(key, _selectedBetType)
         If latest Is Nothing Then
@@ -1102,9 +1102,9 @@ Partial Friend NotInheritable Class MainForm
         Dim series = store.Series(key, _selectedBetType)
         Dim th = _settings.Movers
         ' Rows are built for the newest point in the series, which is the last index.
-        Dim topMovers = TopMovers.BuildRows(series, series.Count - 1, th)
+        Dim moverRows = TopMovers.BuildRows(series, series.Count - 1, th)
         ' OddsGrid が読む OddsRow に変換する。
-        Dim rows = topMovers.Select(Function(r) New OddsRow With {.Popularity = r.Popularity, .Combination = r.Combination, .Odds = r.Odds, .PrevPct = r.PrevPct, .FiveMinPct = r.FiveMinPct, .StartPct = r.StartPct, .TopPct = r.TopPct, .TopRank = r.TopRank}).ToList()
+        Dim rows = moverRows.Select(Function(r) New OddsRow With {.Popularity = r.Popularity, .Combination = r.Combination, .Odds = r.Odds, .PrevPct = r.PrevPct, .FiveMinPct = r.FiveMinPct, .StartPct = r.StartPct, .TopPct = r.TopPct, .TopRank = r.TopRank}).ToList()
         ' 下落TOPの件数を一覧に伝える。
         _grid.SetTopCount(th.TopCount)
         _grid.SetRows(rows)
@@ -1124,8 +1124,8 @@ Partial Friend NotInheritable Class MainForm
     ''' <summary>下落TOPの順位の基準名。</summary>
     Friend Shared Function TopBasisName(basis As TopMoverBasis) As String
         Select Case basis
-            Case TopMoverBasis.Start : Return "監視開始比"
-            Case TopMoverBasis.Prev : Return "前回比"
+            Case TopMoverBasis.SinceStart : Return "監視開始比"
+            Case TopMoverBasis.Previous : Return "前回比"
             Case Else : Return "5分前比"
         End Select
     End Function
@@ -1160,7 +1160,7 @@ Partial Friend NotInheritable Class MainForm
     Private Sub UpdateHeader(now As Date)
         ' 監視している場の次の締切をヘッダーに出す。
         Dim nextRace = _monitor.GetRaces().
-            Where(Function(r) r.Deadline > now AndAlso r.Status <> RaceSaleStatus.Finished AndAlso _settings.Monitor.IsVenueEnabled(r.Key.Jcd)).
+            Where(Function(r) r.Deadline > now AndAlso r.Status <> RaceSaleStatus.Closed AndAlso _settings.Monitor.IsVenueEnabled(r.Key.Jcd)).
             OrderBy(Function(r) r.Deadline).
             FirstOrDefault()
         If nextRace Is Nothing Then
@@ -1333,7 +1333,7 @@ Partial Friend NotInheritable Class MainForm
     ' 次の締切のレース名と時刻。映す場がまだないときに画面に出す。
     Private Shared Function NextDeadlineText(races As IEnumerable(Of RaceInfo), now As Date) As String
         Dim nextRace = races.
-            Where(Function(r) r.Deadline > now AndAlso r.Status <> RaceSaleStatus.Finished).
+            Where(Function(r) r.Deadline > now AndAlso r.Status <> RaceSaleStatus.Closed).
             OrderBy(Function(r) r.Deadline).
             FirstOrDefault()
         Return If(nextRace Is Nothing, "締切になったレースの場のライブを、ここに映します。",
@@ -1432,12 +1432,12 @@ Partial Friend NotInheritable Class MainForm
         Dim result = _results.GetResults(key.RaceDate).FirstOrDefault(Function(r) r.Jcd = key.Jcd AndAlso r.RaceNo = key.RaceNo)
         ' Only the 3連単 payout decides whether a result exists yet. If it is missing, resultText
         ' stays empty and hit stays False.
-        Dim winning = result?.Payouts.FirstOrDefault(Function(p) p.BetType = BetType.Sanrentan)?.Combination
+        Dim winning = result?.Payouts.FirstOrDefault(Function(p) p.BetType = BetType.Trifecta)?.Combination
         If Not String.IsNullOrEmpty(winning) Then
             Dim hits = entries.SelectMany(Function(e) BetHits.Find(e, result).Select(Function(h) $"{BetTypeInfo.DisplayName(e.BetType)} {h.Item1} 払戻 {h.Item2:#,0}円")).ToList()
             hit = hits.Count > 0
             ' 払戻の詳細がまだなら、3連単だけの購入のときに限って「はずれ」と言い切る。
-            Dim settled = If(Not result.IsDetailed, entries.All(Function(e) e.BetType = BetType.Sanrentan), True)
+            Dim settled = If(Not result.IsDetailed, entries.All(Function(e) e.BetType = BetType.Trifecta), True)
             resultText = If(hit, "的中！ " & String.Join("、", hits), $"結果 {winning}" & If(settled, "　はずれ", ""))
         End If
         Dim header = String.Format("買い目（{0}件 計 {1:#,0}円）", entries.Count, entries.Sum(Function(e) e.TotalYen))
@@ -1454,7 +1454,7 @@ Partial Friend NotInheritable Class MainForm
         ' Integer. For example, 100 yen × 12 combinations = 1,200; if that equals TotalYen the
         ' line reads "各100円", and otherwise it shows the total.
         Dim amount = If(CLng(entry.UnitYen) * entry.Combinations.Count = entry.TotalYen, $"各{entry.UnitYen:#,0}円", $"計{entry.TotalYen:#,0}円")
-        Dim mark = If(entry.Status = LedgerStatus.TeleboatShown, "（入力のみ）", If(entry.Status = LedgerStatus.Bought, "", "（要確認）"))
+        Dim mark = If(entry.Status = LedgerStatus.Prepared, "（入力のみ）", If(entry.Status = LedgerStatus.Confirmed, "", "（要確認）"))
         Return $"{BetTypeInfo.DisplayName(entry.BetType)} {combos}  {amount}{mark}"
     End Function
 
@@ -1554,7 +1554,7 @@ Partial Friend NotInheritable Class MainForm
         For Each venue In venues
             Dim jcd = venue.Jcd
             Dim inProgress = races.Where(Function(r) r.Key.Jcd = jcd AndAlso r.Deadline > now AndAlso
-                                                     r.Status <> RaceSaleStatus.Finished).OrderBy(Function(r) r.Deadline).FirstOrDefault()
+                                                     r.Status <> RaceSaleStatus.Closed).OrderBy(Function(r) r.Deadline).FirstOrDefault()
             Dim grade = If(venue.Grade = "" OrElse venue.Grade = "一般", "", " " & venue.Grade)
             Dim day = If(venue.TimeZoneLabel = "", "", $"（{venue.TimeZoneLabel}）")
             Dim note = If(inProgress Is Nothing, "本日終了・リプレイ", $"次 {inProgress.Key.RaceNo}R {inProgress.Deadline:HH:mm}")

@@ -247,7 +247,7 @@ Friend NotInheritable Class PurchaseHistoryForm
                                      BetTypeInfo.DisplayName(entry.BetType),
                                      String.Join(" ", entry.Combinations), entry.Combinations.Count, entry.TotalYen,
                                      StatusText(entry.Status) &
-                                         If(entry.Status = LedgerStatus.Placed AndAlso entry.ReceiptNo <> "",
+                                         If(entry.Status = LedgerStatus.Confirmed AndAlso entry.ReceiptNo <> "",
                                             $"（契約 {entry.ReceiptNo}）", ""),
                                      entry.Message)
             ' Painting, formatting, double-click and row sizing all find the entry through
@@ -261,9 +261,9 @@ Friend NotInheritable Class PurchaseHistoryForm
 
         ' The placed total is always shown, even at zero. Review and input-only totals appear
         ' only when nonzero.
-        Dim placed = entries.Where(Function(e) e.Status = LedgerStatus.Placed).ToList()
-        Dim review = entries.Where(Function(e) e.Status = LedgerStatus.NeedsReview).ToList()
-        Dim freeze = entries.Where(Function(e) e.Status = LedgerStatus.JimenteRequired).ToList()
+        Dim placed = entries.Where(Function(e) e.Status = LedgerStatus.Confirmed).ToList()
+        Dim review = entries.Where(Function(e) e.Status = LedgerStatus.Unknown).ToList()
+        Dim freeze = entries.Where(Function(e) e.Status = LedgerStatus.Prepared).ToList()
         Dim parts2 As New List(Of String)
         parts2.Add($"成立: {placed.Count}件 計 {placed.Sum(Function(e) e.TotalYen):#,0}円")
         If review.Count > 0 Then parts2.Add($"要確認: {review.Count}件 計 {review.Sum(Function(e) e.TotalYen):#,0}円")
@@ -296,7 +296,7 @@ Friend NotInheritable Class PurchaseHistoryForm
 
         Dim bought = contracts.Sum(Function(c) c.TotalAmountYen)
         Dim paid = contracts.Sum(Function(c) c.PayoutAmountYen.GetValueOrDefault())
-        Dim hits = contracts.Count(Function(c) c.Hit)
+        Dim hits = contracts.Where(Function(c) c.Hit).Count()
         _contractSummary.Text =
             $"本日 {contracts.Count}件　購入 {bought:#,0}円　払戻 {paid:#,0}円　収支 {paid - bought:+#,0;-#,0;0}円　的中 {hits}件"
     End Sub
@@ -375,12 +375,12 @@ Friend NotInheritable Class PurchaseHistoryForm
 
     Private Shared Function StatusText(s As LedgerStatus) As String
         Select Case s
-            Case LedgerStatus.Placing : Return "処理中"
-            Case LedgerStatus.Placed : Return "成立"
-            Case LedgerStatus.PlaceFailed : Return "失敗"
+            Case LedgerStatus.Reserved : Return "処理中"
+            Case LedgerStatus.Confirmed : Return "成立"
+            Case LedgerStatus.Failed : Return "失敗"
             Case LedgerStatus.DryRun : Return "動作確認"
-            Case LedgerStatus.NeedsReview : Return "要確認"
-            Case LedgerStatus.JimenteRequired : Return "入力のみ"
+            Case LedgerStatus.Unknown : Return "要確認"
+            Case LedgerStatus.Prepared : Return "入力のみ"
             ' An unlisted status shows its enum name.
             Case Else : Return s.ToString()
         End Select
@@ -388,11 +388,11 @@ Friend NotInheritable Class PurchaseHistoryForm
 
     Private Shared Function StatusColor(s As LedgerStatus) As Color
         Select Case s
-            Case LedgerStatus.Placed : Return Theme.AccentColor
-            Case LedgerStatus.PlaceFailed : Return Theme.FaintColor
-            Case LedgerStatus.NeedsReview : Return Theme.RedColor
+            Case LedgerStatus.Confirmed : Return Theme.AccentColor
+            Case LedgerStatus.Failed : Return Theme.FaintColor
+            Case LedgerStatus.Unknown : Return Theme.RedColor
             Case LedgerStatus.DryRun : Return Theme.DimColor
-            Case LedgerStatus.JimenteRequired : Return Theme.AmberColor
+            Case LedgerStatus.Prepared : Return Theme.AmberColor
             Case Else : Return Theme.TextColor
         End Select
     End Function

@@ -437,7 +437,7 @@ Partial Friend NotInheritable Class ResultsForm
             Where(Function(p) p IsNot Nothing AndAlso p.PayoutYen > 0).ToList()
         Dim parts As New List(Of String) From {$"表示 {visible.Count} レース"}
         If withWinner.Count > 0 Then
-            Dim inCount = withWinner.Count(Function(r) r.Winner.Boat = 1)
+            Dim inCount = withWinner.Where(Function(r) r.Winner.Boat = 1).Count()
             ' Only races with a known winner count. For 7 of 12, this shows 7/12 (58%).
             parts.Add($"1号艇1着 {inCount}/{withWinner.Count}（{inCount * 100.0 / withWinner.Count:0}%）")
         End If
@@ -448,8 +448,8 @@ Partial Friend NotInheritable Class ResultsForm
             Dim median = If(payouts.Count Mod 2 = 1,
                             payouts(payouts.Count \ 2), (payouts(payouts.Count \ 2 - 1) + payouts(payouts.Count \ 2)) \ 2)
             parts.Add($"3連単 平均 ¥{payouts.Average():#,0} / 中央値 ¥{median:#,0}")
-            parts.Add($"万舟 {payouts.Count(Function(v) v >= BigPayout)} 本")
-            Dim popular = tris.Count(Function(p) p.Popularity = 1)
+            parts.Add($"万舟 {payouts.Where(Function(v) v >= BigPayout).Count()} 本")
+            Dim popular = tris.Where(Function(p) p.Popularity = 1).Count()
             ' The percentage is over races with a trifecta payout, not over all races shown.
             parts.Add($"1番人気決着 {popular} 本（{popular * 100.0 / tris.Count:0}%）")
         End If

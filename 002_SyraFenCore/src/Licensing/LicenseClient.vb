@@ -8,6 +8,16 @@ Namespace Licensing
         Public Const SubscribeUrl As String = "https://licensing.example/boat/subscribe.html"
 
         Public Const OfflineGraceDays As Integer = 7
+        Public Const LicenseUrlVariable As String = "SYRAFEN_LICENSE_URL"
+
+        ''' <summary>確認先 URL。環境変数で上書き可（テスト時）</summary>
+        Public ReadOnly Property LicenseUrl As String
+            Get
+                Dim url = Environment.GetEnvironmentVariable(LicenseUrlVariable)
+                If String.IsNullOrWhiteSpace(url) Then Return DefaultUrl
+                Return url.Trim()
+            End Get
+        End Property
 
         Private ReadOnly JsonOptions As New JsonSerializerOptions With {
             .PropertyNameCaseInsensitive = True
