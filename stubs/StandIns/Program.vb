@@ -8,6 +8,8 @@ Module Program
         Console.WriteLine($"stand-ins listening on {server.BaseUrl}")
         Console.WriteLine($"  SYRAFEN_BOATRACE_URL={server.BaseUrl}")
         Console.WriteLine($"  SYRAFEN_TELEBOAT_URL={server.BaseUrl}{BettingSite.Prefix}/")
+        Console.WriteLine($"  SYRAFEN_LICENSE_URL={server.BaseUrl}{LicenseServer.Path}")
+        Console.WriteLine($"  SYRAFEN_UPDATE_MANIFEST={server.BaseUrl}{UpdateServer.Prefix}/config.json")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
 

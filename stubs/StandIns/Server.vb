@@ -40,6 +40,8 @@ Public NotInheritable Class Server
     Public ReadOnly Property BaseUrl As String
     Public ReadOnly Property RaceSite As New RaceSite()
     Public ReadOnly Property BettingSite As New BettingSite(RaceSite)
+    Public ReadOnly Property LicenseServer As New LicenseServer()
+    Public ReadOnly Property UpdateServer As New UpdateServer()
 
     Private Sub New(port As Integer)
         _listener = New TcpListener(IPAddress.Loopback, port)
@@ -147,6 +149,8 @@ Public NotInheritable Class Server
             Return RaceSite.Handle(req.Path, req.Query, Jst.Now)
         End If
         If req.Path.StartsWith(BettingSite.Prefix & "/") Then Return BettingSite.Handle(req)
+        If req.Path = LicenseServer.Path Then Return LicenseServer.Handle(req)
+        If req.Path.StartsWith(UpdateServer.Prefix & "/") Then Return UpdateServer.Handle(req, BaseUrl)
         Return Reply.Html("<html><body>not found</body></html>", 404)
     End Function
 

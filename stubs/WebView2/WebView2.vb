@@ -123,7 +123,7 @@ Namespace Microsoft.Web.WebView2.WinForms
             If _CoreWebView2 Is Nothing Then Return
             Dim text = $"{_CoreWebView2.Source}{Environment.NewLine}{If(_CoreWebView2.IsMuted, "(音なし)", "(音あり)")}"
             TextRenderer.DrawText(e.Graphics, text, Font, ClientRectangle, Color.Gainsboro,
-                                  TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak)
+                                  TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak Or TextFormatFlags.NoPrefix)
         End Sub
     End Class
 

@@ -8,6 +8,8 @@ Public Module StandIn
             Dim s = Server.Start(0)
             Environment.SetEnvironmentVariable("SYRAFEN_BOATRACE_URL", s.BaseUrl)
             Environment.SetEnvironmentVariable("SYRAFEN_TELEBOAT_URL", s.BaseUrl & BettingSite.Prefix & "/")
+            Environment.SetEnvironmentVariable("SYRAFEN_LICENSE_URL", s.BaseUrl & LicenseServer.Path)
+            Environment.SetEnvironmentVariable("SYRAFEN_UPDATE_MANIFEST", s.BaseUrl & UpdateServer.Prefix & "/config.json")
             Return s
         End Function)
 
