@@ -5,6 +5,10 @@ Public Module StandIn
 
     Private ReadOnly _server As New Lazy(Of Server)(
         Function()
+            ' The program's settings, ledger and captures go to a folder of this run, not the user's.
+            Environment.SetEnvironmentVariable("XDG_DATA_HOME", IO.Path.Combine(IO.Path.GetTempPath(), "syrafen-tests-" & Guid.NewGuid().ToString("N")))
+            Environment.SetEnvironmentVariable("SYRAFEN_OPENED_LOG", OpenedLog)
+            Environment.SetEnvironmentVariable("PATH", IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "bin")) & IO.Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
             Dim s = Server.Start(0)
             Environment.SetEnvironmentVariable("SYRAFEN_BOATRACE_URL", s.BaseUrl)
             Environment.SetEnvironmentVariable("SYRAFEN_TELEBOAT_URL", s.BaseUrl & BettingSite.Prefix & "/")
@@ -12,6 +16,9 @@ Public Module StandIn
             Environment.SetEnvironmentVariable("SYRAFEN_UPDATE_MANIFEST", s.BaseUrl & UpdateServer.Prefix & "/config.json")
             Return s
         End Function)
+
+''' <summary>Where the browser and explorer.exe stand-ins record what they were asked to open.</summary>
+    Public ReadOnly OpenedLog As String = IO.Path.Combine(IO.Path.GetTempPath(), $"syrafen-opened-{Guid.NewGuid():N}.log")
 
     Public ReadOnly Property Site As Server
         Get

@@ -38,6 +38,21 @@ Public Module Ui
         Return Await StandIn.WaitUntil(Function() Run(condition), seconds)
     End Function
 
+    ''' <summary>Calls a private method of an object on the UI thread.</summary>
+    Public Function [Call](owner As Object, name As String, ParamArray args As Object()) As Object
+        Return Run(Function() owner.GetType().GetMethod(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(owner, args))
+    End Function
+
+    ''' <summary>The open window of a type, once it is there.</summary>
+    Public Async Function WaitForForm(Of T As Form)(seconds As Integer) As Task(Of T)
+        Dim found As T = Nothing
+        Await WaitFor(Function()
+                          found = Application.OpenForms.OfType(Of T)().FirstOrDefault()
+                          Return found IsNot Nothing
+                      End Function, seconds)
+        Return found
+    End Function
+
     ''' <summary>The controls of a type inside a control, at any depth.</summary>
     Public Function Find(Of T As Control)(root As Control) As List(Of T)
         Dim found As New List(Of T)
