@@ -10,7 +10,8 @@ Imports SyraFen.Core.Models
 ''' the five odds pages, race cards, racer photos, the payout list and result pages, in the page
 ''' shapes that BoatraceParsers reads. Everything is computed from a little data of its own and
 ''' the clock: today's deadlines are spread around the time the server started, odds move every
-''' 30 seconds until the deadline and are final after it, and results appear 5 minutes later.
+''' 30 seconds until the deadline and are final after it, and results appear 5 minutes later
+''' (both can be set).
 ''' </summary>
 Public NotInheritable Class RaceSite
 
@@ -25,6 +26,9 @@ Public NotInheritable Class RaceSite
 
     ''' <summary>How often the odds move.</summary>
     Public Property TickSeconds As Integer = 30
+
+    ''' <summary>How long after the deadline a race's result is out.</summary>
+    Public Property ResultDelayMinutes As Integer = 5
 
     Public Sub New()
         Dim t = Jst.Now.TimeOfDay
@@ -235,7 +239,7 @@ Public NotInheritable Class RaceSite
     End Function
 
     Private Function IsDecided(race As RaceKey, now As Date) As Boolean
-        Return IsVenue(race) AndAlso now >= Deadline(race).AddMinutes(5)
+        Return IsVenue(race) AndAlso now >= Deadline(race).AddMinutes(ResultDelayMinutes)
     End Function
 
     ''' <summary>Every winning combination of a race with its payout in yen and its popularity.</summary>
