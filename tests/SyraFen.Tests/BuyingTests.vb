@@ -128,7 +128,9 @@ Public Class BuyingTests
             Dim grid = Ui.Field(Of DataGridView)(history, "_grid")
             Dim count = ledger.Entries(StandIn.Today).Count
             Assert.True(Await Ui.WaitFor(Function() grid.Rows.Count = count, 10))
-            Assert.Contains("600", Ui.Run(Function() Ui.Field(Of Label)(history, "_summary").Text).Replace(",", ""))
+            Assert.Contains(Ui.Run(Function() grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CType(r.Tag, LedgerEntry).OrderId).ToList()), Function(id) id = order.OrderId)
+            Dim placed = ledger.Entries(StandIn.Today).Where(Function(e) e.Status = LedgerStatus.Confirmed).ToList()
+            Assert.Contains($"成立: {placed.Count}件 計 {placed.Sum(Function(e) e.TotalYen):#,0}円", Ui.Run(Function() Ui.Field(Of Label)(history, "_summary").Text))
 
             Ui.Run(Sub() Ui.Field(Of Button)(history, "_fetchButton").PerformClick())
             Dim contracts = Ui.Field(Of DataGridView)(history, "_contractGrid")

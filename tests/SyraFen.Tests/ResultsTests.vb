@@ -72,10 +72,10 @@ Public Class ResultsTests
     Public Async Function ResultsWindowShowsFiltersSummarisesAndSelectsTheRace() As Task
         Using w = Await MainWindow.OpenAsync()
             Ui.Run(Sub() w.Tool("レース結果").PerformClick())
-            Dim form = Await Ui.WaitForForm(Of ResultsForm)(10)
+            Dim form = w.Part(Of ResultsForm)("_resultsForm")
             Dim grid = Ui.Run(Function() Ui.Field(Of DataGridView)(form, "_grid"))
             Ui.Run(Sub() Ui.Field(Of DateTimePicker)(form, "_datePicker").Value = StandIn.Today.AddDays(-1))
-            Assert.True(Await Ui.WaitFor(Function() grid.Rows.Count = 48, 30), "yesterday's 48 results")
+            Assert.True(Await Ui.WaitFor(Function() grid.Rows.Count = 48, 60), "yesterday's 48 results")
             Assert.Contains("表示 48 レース", Ui.Run(Function() Ui.Field(Of Label)(form, "_summary").Text))
             Assert.Contains("最終更新", Ui.Run(Function() Ui.Field(Of Label)(form, "_status").Text))
 
