@@ -53,6 +53,16 @@ Public Module Ui
         Return found
     End Function
 
+    ''' <summary>Answers the message box the program is showing.</summary>
+    Public Async Function AnswerMessageBoxAsync(answer As DialogResult) As Task
+        Dim box As Form = Nothing
+        Assert.True(Await WaitFor(Function()
+                                         box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name.Contains("MessageBox"))
+                                         Return box IsNot Nothing
+                                     End Function, 20), "no question was shown")
+        box.BeginInvoke(New Action(Sub() Find(Of Button)(box).First(Function(b) b.Text = answer.ToString()).PerformClick())) ' Mono's message box names its buttons in English.
+    End Function
+
     ''' <summary>The controls of a type inside a control, at any depth.</summary>
     Public Function Find(Of T As Control)(root As Control) As List(Of T)
         Dim found As New List(Of T)

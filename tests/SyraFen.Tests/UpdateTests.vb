@@ -5,16 +5,6 @@ Imports SyraFen.Core.Updates
 ''' <summary>The update check and install, against the update stand-in.</summary>
 Public Class UpdateTests
 
-    ''' <summary>Answers the message box the program is showing.</summary>
-    Private Shared Async Function AnswerAsync(answer As DialogResult) As Task
-        Dim box As Form = Nothing
-        Assert.True(Await Ui.WaitFor(Function()
-                                         box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name.Contains("MessageBox"))
-                                         Return box IsNot Nothing
-                                     End Function, 20), "no question was shown")
-        box.BeginInvoke(New Action(Sub() Ui.Find(Of Button)(box).First(Function(b) b.Text = answer.ToString()).PerformClick()))
-    End Function
-
     <Fact>
     Public Async Function StartupCheckOffersTheNewVersionAndAcceptingAppliesItAndRestarts() As Task
         Dim applied = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "update-version.txt")
@@ -23,13 +13,13 @@ Public Class UpdateTests
             StandIn.Site.UpdateServer.Version = "1.1.0"
             Dim version = w.Part(Of ToolStripStatusLabel)("_statusVersion")
             Ui.Run(Sub() version.PerformClick())
-            Await AnswerAsync(DialogResult.No)
+            Await Ui.AnswerMessageBoxAsync(DialogResult.No)
             Assert.True(Await Ui.WaitFor(Function() version.Text.Contains("新しいバージョン 1.1.0"), 10))
             Assert.Contains("1.1.0 が公開されています", Ui.Run(Function() w.Part(Of TextBox)("_logBox").Text))
             Assert.False(IO.File.Exists(applied))
 
             w.Form.BeginInvoke(New Action(Sub() version.PerformClick()))
-            Await AnswerAsync(DialogResult.Yes)
+            Await Ui.AnswerMessageBoxAsync(DialogResult.Yes)
             Assert.True(Await StandIn.WaitUntil(Function() Program.RestartAfterUpdate, 20))
             Assert.True(Await Ui.WaitFor(Function() w.Form.IsDisposed, 20))
             Assert.Equal("1.1.0", IO.File.ReadAllText(applied))
