@@ -46,7 +46,7 @@ Public Class LiveTests
             Assert.True(Await Ui.WaitFor(Function() top.Venue = chosen AndAlso bottom.IsCollapsed, 10))
             Assert.Equal(chosen, w.Part(Of AppSettings)("_settings").Ui.LiveTopVenue)
         End Using
-        Using w = Await MainWindow.OpenAsync()
+        Using w = Await MainWindow.OpenAsync(kept:=True)
             Dim top = w.Part(Of LivePanel)("_liveTop")
             Assert.True(Await Ui.WaitFor(Function() top.ManualMode AndAlso top.SelectedVenue = chosen AndAlso top.Venue = chosen, 15))
             Ui.Run(Sub() w.Part(Of CheckBox)("_autoLive").Checked = True)

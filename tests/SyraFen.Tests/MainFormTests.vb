@@ -121,7 +121,7 @@ Public Class MainFormTests
         Using w = Await MainWindow.OpenAsync()
             Ui.Run(Sub() w.Form.Bounds = bounds)
         End Using
-        Using w = Await MainWindow.OpenAsync()
+        Using w = Await MainWindow.OpenAsync(kept:=True)
             Assert.Equal(bounds.Size, Ui.Run(Function() w.Form.Size))
         End Using
     End Function
