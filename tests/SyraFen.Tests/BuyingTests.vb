@@ -7,11 +7,6 @@ Imports SyraFen.Teleboat
 ''' <summary>Buying tickets and the purchase record, through the race and betting stand-ins.</summary>
 Public Class BuyingTests
 
-    Private Shared Sub SaveDemoCredentials()
-        Dim a = StandIn.Site.BettingSite.DemoAccount
-        CredentialStore.Save(New TeleboatCredentials With {.MemberNo = a.MemberNo, .Pin = a.Pin, .AuthPassword = a.AuthPassword, .VotePassword = a.VotePassword})
-    End Sub
-
     ''' <summary>Selects a race that closes in more than ten minutes, so the guard's deadline margin never gets in the way.</summary>
     Private Shared Async Function SelectLaterRaceAsync(w As MainWindow) As Task(Of RaceKey)
         Ui.Run(Sub() w.Part(Of CheckBox)("_autoFollow").Checked = False)
@@ -26,7 +21,7 @@ Public Class BuyingTests
     <Fact>
     Public Async Function GridRowsGoToTheTicketWindowAndAreEnteredOnTheBettingSite() As Task
         Dim unused = StandIn.Site
-        SaveDemoCredentials()
+        CredentialStore.Save(StandIn.DemoCredentials())
         Using w = Await MainWindow.OpenAsync()
             Dim race = Await SelectLaterRaceAsync(w)
             Ui.Run(Sub()
@@ -100,7 +95,7 @@ Public Class BuyingTests
         Dim a = StandIn.Site.BettingSite.DemoAccount
         Dim ledger As New PurchaseLedger(IO.Path.Combine(IO.Path.GetTempPath(), "ledger-" & Guid.NewGuid().ToString("N")))
         Dim browser As New TeleboatBrowser(IO.Path.Combine(IO.Path.GetTempPath(), "captures"))
-        Dim assistant As New TeleboatBetAssistant(browser, Function() New TeleboatCredentials With {.MemberNo = a.MemberNo, .Pin = a.Pin, .AuthPassword = a.AuthPassword, .VotePassword = a.VotePassword})
+        Dim assistant As New TeleboatBetAssistant(browser, Function() StandIn.DemoCredentials())
         For Each mode In {(True, LedgerStatus.DryRun), (False, LedgerStatus.Confirmed)}
                 Dim settings As New PurchaseSettings With {.DryRun = mode.Item1}
                 Dim service As New PurchaseService(settings, ledger, assistant, New ServerClock())
@@ -117,7 +112,7 @@ Public Class BuyingTests
     <Fact>
     Public Async Function PurchaseRecordListsTheDayAndTheBettingSitesContracts() As Task
         Dim unused = StandIn.Site
-        SaveDemoCredentials()
+        CredentialStore.Save(StandIn.DemoCredentials())
         Using w = Await MainWindow.OpenAsync()
             Dim ledger = w.Part(Of PurchaseLedger)("_purchaseLedger")
             Dim key As New RaceKey(StandIn.Today, StandIn.Site.RaceSite.Venues(StandIn.Today)(2), 3)

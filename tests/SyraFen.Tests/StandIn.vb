@@ -26,6 +26,12 @@ Public Module StandIn
         End Get
     End Property
 
+''' <summary>The betting stand-in's account, with another vote password or PIN where a test needs one.</summary>
+    Public Function DemoCredentials(Optional votePassword As String = Nothing, Optional pin As String = Nothing) As SyraFen.Teleboat.TeleboatCredentials
+        Dim a = Site.BettingSite.DemoAccount
+        Return New SyraFen.Teleboat.TeleboatCredentials With {.MemberNo = a.MemberNo, .Pin = If(pin, a.Pin), .AuthPassword = a.AuthPassword, .VotePassword = If(votePassword, a.VotePassword)}
+    End Function
+
     Public ReadOnly Property Today As Date
         Get
             Return DateTime.UtcNow.AddHours(9).Date

@@ -6,11 +6,6 @@ Public Class TeleboatTests
 
     Private ReadOnly _browser As New TeleboatBrowser(IO.Path.Combine(IO.Path.GetTempPath(), "captures"))
 
-    Private Shared Function Credentials(Optional votePassword As String = "5678", Optional pin As String = "1234") As TeleboatCredentials
-        Dim a = StandIn.Site.BettingSite.DemoAccount
-        Return New TeleboatCredentials With {.MemberNo = a.MemberNo, .Pin = pin, .AuthPassword = a.AuthPassword, .VotePassword = votePassword}
-    End Function
-
     ''' <summary>Two bets on the last race of the first venue, which is still on sale.</summary>
     Private Shared Function Orders() As IReadOnlyList(Of BetOrder)
         Dim jcd = StandIn.Site.RaceSite.Venues(StandIn.Today)(0)
@@ -29,7 +24,7 @@ Public Class TeleboatTests
 
     <Fact>
     Public Async Function ReadsBalanceAndEveryPageOfContracts() As Task
-        Dim snap = Await _browser.ReadAccountAsync(Credentials(), True)
+        Dim snap = Await _browser.ReadAccountAsync(StandIn.DemoCredentials(), True)
         Assert.True(snap.LoggedIn)
         Assert.Equal(StandIn.Site.BettingSite.DemoAccount.Balance, snap.Balance)
         Dim contracts = StandIn.Site.BettingSite.DemoAccount.Contracts
@@ -41,14 +36,14 @@ Public Class TeleboatTests
 
     <Fact>
     Public Async Function WrongPinIsNotLoggedIn() As Task
-        Dim snap = Await _browser.ReadAccountAsync(Credentials(pin:="0000"), False)
+        Dim snap = Await _browser.ReadAccountAsync(StandIn.DemoCredentials(pin:="0000"), False)
         Assert.False(snap.LoggedIn)
         Assert.Null(snap.Balance)
     End Function
 
     <Fact>
     Public Async Function PrepareOnlyAndDryRunStopBeforeVoting() As Task
-        Dim assistant As New TeleboatBetAssistant(_browser, Function() Credentials())
+        Dim assistant As New TeleboatBetAssistant(_browser, Function() StandIn.DemoCredentials())
         Dim before = StandIn.Site.BettingSite.DemoAccount.Balance
         Dim prepared = Await assistant.PrepareAsync(Orders(), VoteMode.PrepareOnly, Threading.CancellationToken.None)
         Assert.Equal(LedgerStatus.Prepared, prepared.Status)
@@ -64,7 +59,7 @@ Public Class TeleboatTests
     Public Async Function SubmitVotesAndReadsTheResultBack() As Task
         Dim account = StandIn.Site.BettingSite.DemoAccount
         Dim before = account.Balance
-        Dim result = Await New TeleboatBetAssistant(_browser, Function() Credentials()).PrepareAsync(Orders(), VoteMode.Submit, Threading.CancellationToken.None)
+        Dim result = Await New TeleboatBetAssistant(_browser, Function() StandIn.DemoCredentials()).PrepareAsync(Orders(), VoteMode.Submit, Threading.CancellationToken.None)
         Assert.Equal(LedgerStatus.Confirmed, result.Status)
         Assert.Equal(account.Contracts.Last().No, result.ReceiptNo)
         Assert.Equal(before - 500, account.Balance)
@@ -74,10 +69,10 @@ Public Class TeleboatTests
     Public Async Function WrongOrMissingVotePasswordNeverVotes() As Task
         Dim account = StandIn.Site.BettingSite.DemoAccount
         Dim before = account.Contracts.Count
-        Dim wrong = Await New TeleboatBetAssistant(_browser, Function() Credentials("0000")).PrepareAsync(Orders(), VoteMode.Submit, Threading.CancellationToken.None)
+        Dim wrong = Await New TeleboatBetAssistant(_browser, Function() StandIn.DemoCredentials("0000")).PrepareAsync(Orders(), VoteMode.Submit, Threading.CancellationToken.None)
         Assert.Equal(LedgerStatus.Failed, wrong.Status)
         Assert.Contains("投票用パスワードが違います", wrong.Message)
-        Dim missing = Await New TeleboatBetAssistant(_browser, Function() Credentials("")).PrepareAsync(Orders(), VoteMode.Submit, Threading.CancellationToken.None)
+        Dim missing = Await New TeleboatBetAssistant(_browser, Function() StandIn.DemoCredentials("")).PrepareAsync(Orders(), VoteMode.Submit, Threading.CancellationToken.None)
         Assert.Equal(LedgerStatus.Prepared, missing.Status)
         Assert.Contains("投票用パスワードが保存されていない", missing.Message)
         Assert.Equal(before, account.Contracts.Count)
