@@ -17,11 +17,14 @@ Public NotInheritable Class UpdateServer
     ''' <summary>When set, the manifest names this hash instead of the zip's own.</summary>
     Public Property HashOverride As String
 
-    ''' <summary>The update: a note of the version it brings.</summary>
+    ''' <summary>The update: a note of the version it brings; the same bytes for the same version.</summary>
     Public Function BuildZip() As Byte()
         Using ms As New MemoryStream()
             Using zip As New ZipArchive(ms, ZipArchiveMode.Create, True)
-                Using w As New StreamWriter(zip.CreateEntry("update-version.txt").Open(), Encoding.UTF8)
+                Dim entry = zip.CreateEntry("update-version.txt")
+                ' A fixed time, so the zip of a version has the same bytes (and hash) whenever it is asked for.
+                entry.LastWriteTime = New DateTimeOffset(2026, 1, 1, 0, 0, 0, TimeSpan.Zero)
+                Using w As New StreamWriter(entry.Open(), Encoding.UTF8)
                     w.Write(Version)
                 End Using
             End Using

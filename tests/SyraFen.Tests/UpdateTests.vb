@@ -18,6 +18,8 @@ Public Class UpdateTests
             Assert.Contains("1.1.0 が公開されています", Ui.Run(Function() w.Part(Of TextBox)("_logBox").Text))
             Assert.False(IO.File.Exists(applied))
 
+            ' A user answers some seconds after the check: the download must still match the manifest's hash.
+            Await Task.Delay(5000)
             w.Form.BeginInvoke(New Action(Sub() version.PerformClick()))
             Await Ui.AnswerMessageBoxAsync(DialogResult.Yes)
             Assert.True(Await StandIn.WaitUntil(Function() Program.RestartAfterUpdate, 20))
