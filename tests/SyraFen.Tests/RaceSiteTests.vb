@@ -29,6 +29,22 @@ Public Class RaceSiteTests
     End Function
 
     <Fact>
+    Public Async Function RestartOnAnotherDayIsNotLoadedBeforeThatDaysListIs() As Task
+        Using client = NewClient(), monitor As New OddsMonitor(client, client.Clock, New MonitorSettings With {.MinRequestIntervalMs = 0})
+            monitor.Start(StandIn.Today)
+            Assert.True(Await StandIn.WaitUntil(Function() monitor.IsInitialLoadComplete, 20))
+            Await monitor.StopAsync()
+            ' The new day's first, partial schedule (its venue list) is not its initial load.
+            Dim firstSeen As Boolean? = Nothing
+            AddHandler monitor.ScheduleUpdated, Sub() If firstSeen Is Nothing Then firstSeen = monitor.IsInitialLoadComplete
+            monitor.Start(StandIn.Today.AddDays(1))
+            Assert.True(Await StandIn.WaitUntil(Function() monitor.IsInitialLoadComplete AndAlso monitor.GetRaces().Count = 48, 20))
+            Assert.False(firstSeen)
+            Await monitor.StopAsync()
+        End Using
+    End Function
+
+    <Fact>
     Public Async Function ClosedRacesHaveFinalOddsResultsAndTheSitesClock() As Task
         Using client = NewClient()
             Dim venues = Await client.GetVenuesAsync(StandIn.Today, Threading.CancellationToken.None)

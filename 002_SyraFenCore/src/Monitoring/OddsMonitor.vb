@@ -132,6 +132,7 @@ Namespace Monitoring
                 _races.Clear()
                 _fetchState.Clear()
                 _scheduleLoadedAt = DateTime.MinValue
+                _initialLoadComplete = False
             End SyncLock
             History.Clear()
         End Sub
