@@ -717,6 +717,7 @@ Partial Friend NotInheritable Class MainForm
         _venueStrip.Controls.Clear()
         ShowRaceHeader(Nothing)
         _grid.SetRows(New List(Of OddsRow)())
+        _gridInfo.Text = ""
         _monitor.Start(day)
         _resultsCollector.Start(day)
     End Function
