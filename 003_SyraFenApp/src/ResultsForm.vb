@@ -71,9 +71,9 @@ Partial Friend NotInheritable Class ResultsForm
         AddHandler _datePicker.ValueChanged,
             Sub()
                 ' The key holds only venue codes, so the same set of venues on another day
-                ' would not rebuild the strip. Clearing it forces new grade suffixes and
-                ' states.
-                _venueKey = ""
+                ' would not rebuild the strip. Nothing (no key, not even a day with no
+                ' venues) forces new grade suffixes and states.
+                _venueKey = Nothing
                 _dirty = True
                 RefreshNow()
             End Sub
@@ -283,7 +283,7 @@ Partial Friend NotInheritable Class ResultsForm
         Dim ordered = venues.OrderBy(Function(j) j).ToList()
         Dim key = String.Join(",", ordered)
         ' 作り直すと選択・スクロール位置が飛ぶため、場の並びが変わったときだけ再構築する。
-        If key = _venueKey Then Return
+        If _venueKey IsNot Nothing AndAlso key = _venueKey Then Return
         _venueKey = key
         _venueStrip.SuspendLayout()
         _venueStrip.Controls.Clear()
