@@ -26,6 +26,7 @@ Partial Public NotInheritable Class TeleboatBrowser
                 Dim windowId As Integer = win.Value.GetProperty("windowId").GetInt32()
                 ' Several pages can share one window, so each windowId is changed only once.
                 If Not opened.Add(windowId) Then
+                    Await session.DetachAsync()
                     Continue For
                 End If
                 Dim args As New Dictionary(Of String, Object) From {
@@ -35,6 +36,7 @@ Partial Public NotInheritable Class TeleboatBrowser
                     }}
                 }
                 Await session.SendAsync("Browser.setWindowBounds", args)
+                Await session.DetachAsync()
                 changed += 1
             Catch ex As PlaywrightException
                 Log($"ブラウザウィンドウの表示切り替えに失敗しました（{RedactText(page.Url)}）: {ex.Message}", True)

@@ -72,7 +72,7 @@ Partial Public NotInheritable Class TeleboatBrowser
 
         Dim deadline = DateTime.UtcNow.AddSeconds(30)
         Do
-            ct.ThrowIfCancellationRequested()
+            If ct.IsCancellationRequested Then Throw New TeleboatBetException("「OK」を押した後に取り消されたため、投票結果の画面を待たずに止めました。", New OperationCanceledException(ct), True)
             Try
                 If Await IsResultPageAsync(page) Then Exit Do
                 ' Treated as a rejection only after the page has changed document and the

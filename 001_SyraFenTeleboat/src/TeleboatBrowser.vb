@@ -115,13 +115,13 @@ Partial Public NotInheritable Class TeleboatBrowser
     ''' </summary>
     Private Shared Function KachishikiCode(bt As BetType) As Integer
         Select Case bt
-            Case BetType.QuinellaPlace : Return 1
-            Case BetType.Quinella : Return 2
+            Case BetType.Win : Return 1
+            Case BetType.Place : Return 2
             Case BetType.Exacta : Return 3
-            Case BetType.Trio : Return 4
-            Case BetType.Trifecta : Return 5
-            Case BetType.Win : Return 6
-            Case BetType.Place : Return 7
+            Case BetType.Quinella : Return 4
+            Case BetType.QuinellaPlace : Return 5
+            Case BetType.Trifecta : Return 6
+            Case BetType.Trio : Return 7
             Case Else
                 ' An unmapped bet type throws rather than falling through to some code.
                 Throw New ArgumentOutOfRangeException(NameOf(bt))
@@ -189,6 +189,8 @@ Partial Public NotInheritable Class TeleboatBrowser
         ' Calling this again once a context exists does nothing, so LoginAsync can call it every
         ' time.
         If IsOpen Then Return
+        ' A Playwright left behind by a browser that the user closed is released first.
+        _playwright?.Dispose()
         _playwright = Await Playwright.CreateAsync()
 
         Dim userDataDir As String = AppPaths.EnsureDir(Path.Combine(AppPaths.SettingsDirectory, "browser"))
@@ -197,14 +199,24 @@ Partial Public NotInheritable Class TeleboatBrowser
         ' これを付けないと Playwright の既定ビューポート(1280x720)に固定され、Ctrl+/-
         ' による拡大率変更が反映されない（ビューポートが全面を覆ってページが再描画されないため）。
         ' Locale(ja-JP)を固定しないとEdge自体の既定ロケールが反映されるため、日本語にする。
-        _context = Await _playwright.Chromium.LaunchPersistentContextAsync(userDataDir, New BrowserTypeLaunchPersistentContextOptions With {
-            .Channel = "msedge",
-            .Headless = False,
-            .ViewportSize = ViewportSize.NoViewport,
-            .Locale = "ja-JP"
-        })
+        Try
+            _context = Await _playwright.Chromium.LaunchPersistentContextAsync(userDataDir, New BrowserTypeLaunchPersistentContextOptions With {
+                .Channel = "msedge",
+                .Headless = False,
+                .ViewportSize = ViewportSize.NoViewport,
+                .Locale = "ja-JP"
+            })
+        Catch
+            _playwright.Dispose()
+            _playwright = Nothing
+            Throw
+        End Try
         AddHandler _context.Page, AddressOf OnNewPage
-        AddHandler _context.Close, Sub() Log("ブラウザが閉じられました。")
+        AddHandler _context.Close, Sub(sender, closed)
+                                       Log("ブラウザが閉じられました。")
+                                       ' Closed by the user (CloseAsync has already let go of it): the next OpenAsync opens a new one.
+                                       If closed Is _context Then _context = Nothing : _loginPage = Nothing : _VotePage = Nothing
+                                   End Sub
 
         ' The existing page is reused if the context already has one, instead of opening a second
         ' window.

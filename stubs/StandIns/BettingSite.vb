@@ -29,7 +29,7 @@ Public NotInheritable Class BettingSite
         Public Bets As New List(Of (BetType As BetType, Combination As String, Yen As Integer))
     End Class
 
-    Private Shared ReadOnly KatiTypes As BetType() = {BetType.Trifecta, BetType.QuinellaPlace, BetType.Quinella, BetType.Exacta, BetType.Trio, BetType.Trifecta, BetType.Win, BetType.Place}
+    Private Shared ReadOnly KatiTypes As BetType() = {BetType.Trifecta, BetType.Win, BetType.Place, BetType.Exacta, BetType.Quinella, BetType.QuinellaPlace, BetType.Trifecta, BetType.Trio}
 
     Private ReadOnly _races As RaceSite
     Private ReadOnly _lock As New Object()

@@ -63,6 +63,29 @@ Public Class TeleboatTests
         Assert.Equal(LedgerStatus.Confirmed, result.Status)
         Assert.Equal(account.Contracts.Last().No, result.ReceiptNo)
         Assert.Equal(before - 500, account.Balance)
+        ' Each bet went in under its own bet type.
+        Assert.Equal(New List(Of BetType) From {BetType.Trifecta, BetType.Trifecta, BetType.Quinella}, account.Contracts.Last().Bets.Select(Function(b) b.BetType).ToList())
+    End Function
+
+    <Fact>
+    Public Async Function CancelAfterTheFinalOkLeavesTheBrowserOpenForChecking() As Task
+        Dim account = StandIn.Site.BettingSite.DemoAccount
+        Dim before = account.Contracts.Count
+        Using cts As New Threading.CancellationTokenSource()
+            AddHandler _browser.LogMessage, Sub(s, e) If e.Message.StartsWith("確認のポップアップで「OK」") Then cts.Cancel()
+            Dim result = Await New TeleboatBetAssistant(_browser, Function() StandIn.DemoCredentials()).PrepareAsync(Orders(), VoteMode.Submit, cts.Token)
+            Assert.Equal(LedgerStatus.Unknown, result.Status)
+        End Using
+        Assert.True(_browser.IsLoggedIn)
+        Assert.True(Await StandIn.WaitUntil(Function() account.Contracts.Count = before + 1, 10))
+    End Function
+
+    <Fact>
+    Public Async Function LogsInAgainAfterTheUserClosedTheBrowser() As Task
+        Assert.True(Await _browser.LoginAsync(StandIn.DemoCredentials()))
+        Await _browser.VotePage.Context.CloseAsync()
+        Assert.True(Await StandIn.WaitUntil(Function() Not _browser.IsOpen, 10))
+        Assert.True(Await _browser.LoginAsync(StandIn.DemoCredentials()))
     End Function
 
     <Fact>
