@@ -45,6 +45,14 @@ Public Class ParserTests
     End Sub
 
     <Fact>
+    Public Sub OddsPageWithOneSectionMissingKeepsTheOtherLive()
+        Dim html = Page("odds_winplace.html").Replace("単勝オッズ", "-")
+        Dim r = BoatraceParsers.ParseOddsPage(OddsPage.WinPlace, html, New RaceKey(Day, 4, 1), Day)
+        Assert.Equal(New List(Of OddsPageState) From {OddsPageState.NoData, OddsPageState.Live}, r.Snapshots.Select(Function(s) s.State).ToList())
+        Assert.Equal(OddsPageState.Live, r.State)
+    End Sub
+
+    <Fact>
     Public Sub OddsPageWithTooFewCellsIsRefused()
         Dim html = Page("odds_winplace.html").Replace("<td class=""oddsPoint"">1.5</td>", "")
         Assert.Throws(Of BoatraceParseException)(Function() BoatraceParsers.ParseOddsPage(OddsPage.WinPlace, html, New RaceKey(Day, 4, 1), Day))

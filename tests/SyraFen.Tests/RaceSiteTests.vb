@@ -24,6 +24,16 @@ Public Class RaceSiteTests
             ' Races closing within the watch window are followed in the background.
             Dim soon = monitor.GetRaces().OrderBy(Function(r) r.Deadline).First(Function(r) r.Deadline > client.Clock.Now AndAlso r.Key <> focus).Key
             Assert.True(Await StandIn.WaitUntil(Function() monitor.History.Latest(soon, BetType.Trifecta) IsNot Nothing, 30))
+            ' A deadline change is logged outside the monitor's lock: a handler may wait on a thread that reads the races.
+            Dim readWhileLogging As Boolean? = Nothing
+            AddHandler monitor.LogMessage, Sub(s, e) If e.Message.StartsWith("締切変更") Then readWhileLogging = Task.Run(Function() monitor.GetRaces()).Wait(5000)
+            StandIn.Site.RaceSite.Anchor += TimeSpan.FromMinutes(1)
+            Try
+                Assert.True(Await StandIn.WaitUntil(Function() readWhileLogging.HasValue, 20), "no deadline change was seen")
+                Assert.True(readWhileLogging)
+            Finally
+                StandIn.Site.RaceSite.Anchor -= TimeSpan.FromMinutes(1)
+            End Try
             Await monitor.StopAsync()
         End Using
     End Function

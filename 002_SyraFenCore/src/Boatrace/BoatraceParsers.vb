@@ -595,14 +595,14 @@ Public Module BoatraceParsers
             Dim oddsCells As IList(Of IElement) = If(table Is Nothing,
                 New List(Of IElement)(), table.QuerySelectorAll("td.oddsPoint").ToList())
             Dim values As New Dictionary(Of String, OddsValue)()
+            Dim sectionState = result.State
             If oddsCells.Count = 0 Then
                 For Each combo In combinations
                     values(combo) = OddsValue.Unavailable
                 Next
-                ' result.State is shared across sections, so one missing table turns every later
-                ' section into NoData, while snapshots already added keep the earlier state; Final
-                ' is never downgraded.
-                If result.State <> OddsPageState.Final Then result.State = OddsPageState.NoData
+                ' Only this section becomes NoData; the other sections keep the page's state, and
+                ' Final is never downgraded.
+                If sectionState <> OddsPageState.Final Then sectionState = OddsPageState.NoData
             Else
                 ' Cells are mapped to combinations purely by position, so a count mismatch throws
                 ' rather than silently shifting every value onto the wrong combination.
@@ -617,9 +617,11 @@ Public Module BoatraceParsers
                     values(combinations(i)) = OddsValue.Parse(oddsCells(i).TextContent)
                 Next
             End If
-            result.Snapshots.Add(New OddsSnapshot(race, section.Item1, fetchedAt, result.State,
+            result.Snapshots.Add(New OddsSnapshot(race, section.Item1, fetchedAt, sectionState,
                                                   result.SiteUpdatedAt, values))
         Next
+        ' The page has no odds yet only when none of its sections has a table.
+        If result.Snapshots.All(Function(snap) snap.State = OddsPageState.NoData) Then result.State = OddsPageState.NoData
         Return result
     End Function
 

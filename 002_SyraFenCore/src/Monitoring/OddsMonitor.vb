@@ -240,14 +240,15 @@ Namespace Monitoring
             End SyncLock
         End Sub
 
-        Private Sub ApplyPageInfo(race As RaceKey, res As BoatraceParsers.OddsPageResult)
+        ''' <summary>Called under _lock; the deadline changes it finds go to deadlineChanges, for the caller to log once the lock is released.</summary>
+        Private Sub ApplyPageInfo(race As RaceKey, res As BoatraceParsers.OddsPageResult, deadlineChanges As List(Of String))
             For Each kv In res.Deadlines
                 Dim targetKey = New RaceKey(race.RaceDate, race.Jcd, kv.Key)
                 Dim targetRace As RaceInfo = Nothing
                 ' An odds page carries deadlines for other races at the same venue. These update
                 ' those races too, not just the fetched one.
                 If _races.TryGetValue(targetKey, targetRace) AndAlso targetRace.Deadline <> kv.Value Then
-                    Log(MonitorLogLevel.Info, $"締切変更: {targetKey.DisplayName} {targetRace.Deadline:HH:mm} → {kv.Value:HH:mm}")
+                    deadlineChanges.Add($"締切変更: {targetKey.DisplayName} {targetRace.Deadline:HH:mm} → {kv.Value:HH:mm}")
                     targetRace.Deadline = kv.Value
                 End If
             Next
@@ -361,14 +362,19 @@ Namespace Monitoring
                 Return
             End Try
 
+            Dim deadlineChanges As New List(Of String)
             SyncLock _lock
                 ' A success clears the failure count, which ends the backoff for this page.
                 st.Failures = 0
                 ' Once a final page is seen, this page is no longer planned for either the focus
                 ' race or the background races.
                 If result.State = OddsPageState.Final Then st.FinalFetched = True
-                ApplyPageInfo(race, result)
+                ApplyPageInfo(race, result, deadlineChanges)
             End SyncLock
+            ' Logged outside the lock, so a handler that waits for the UI thread cannot deadlock with it.
+            For Each message In deadlineChanges
+                Log(MonitorLogLevel.Info, message)
+            Next
 
             Dim changed As New List(Of BetType)
             For Each s In result.Snapshots
@@ -431,12 +437,13 @@ Namespace Monitoring
         Private Async Function LoadVenueRacesAsync(v As VenueDay, isFirst As Boolean, ct As CancellationToken) As Task
             Try
                 Dim races = Await _source.GetVenueRacesAsync(RaceDate, v.Jcd, ct).ConfigureAwait(False)
+                Dim deadlineChanges As New List(Of String)
                 SyncLock _lock
                     For Each r In races
                         Dim existing As RaceInfo = Nothing
                         If _races.TryGetValue(r.Key, existing) Then
                             If existing.Deadline <> r.Deadline AndAlso Not isFirst Then
-                                Log(MonitorLogLevel.Info, $"締切変更: {r.Key.DisplayName} {existing.Deadline:HH:mm} → {r.Deadline:HH:mm}")
+                                deadlineChanges.Add($"締切変更: {r.Key.DisplayName} {existing.Deadline:HH:mm} → {r.Deadline:HH:mm}")
                             End If
                             existing.Deadline = r.Deadline
                             ' Closed is sticky. A schedule reload can move a closed race only to
@@ -450,6 +457,9 @@ Namespace Monitoring
                         End If
                     Next
                 End SyncLock
+                For Each message In deadlineChanges
+                    Log(MonitorLogLevel.Info, message)
+                Next
                 RaiseEvent ScheduleUpdated(Me, EventArgs.Empty)
             Catch ex As Exception When TypeOf ex Is HttpRequestException OrElse TypeOf ex Is BoatraceParseException
                 Log(MonitorLogLevel.Warning, $"{v.Name}のレース一覧の取得に失敗: {ex.Message}")

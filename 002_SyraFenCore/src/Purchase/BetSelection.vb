@@ -370,7 +370,8 @@ Namespace Purchase
                     CheckBoats(AxisBoats, "軸", problems)
                     CheckBoats(Opponents, "相手", problems)
                     Dim axis = Valid(AxisBoats)
-                    If axis.Length <> AxisBoats.Count Then problems.Add("軸に同じ艇が2回あります")
+                    ' Out-of-range boats are reported by CheckBoats, so only in-range repeats count here.
+                    If axis.Length <> AxisBoats.Where(Function(b) b >= 1 AndAlso b <= 6).Count() Then problems.Add("軸に同じ艇が2回あります")
                     If axis.Length = 0 Then
                         problems.Add("軸の艇を選んでください")
                     ElseIf axis.Length >= size Then
@@ -446,9 +447,9 @@ Namespace Purchase
                     If token.EndsWith("円") OrElse token.StartsWith("@") Then
                         Dim value As Integer
                         ' A value outside Integer's range fails to parse here and is reported
-                        ' against the upper limit.
+                        ' against the upper limit; anything else that is not a number is unreadable.
                         If Not Integer.TryParse(token.Replace("円", "").Replace("@", ""), value) Then
-                            result.Errors.Add($"{place}金額「{token}」が大きすぎます（上限 {MaxUnitYen:#,0}円）")
+                            result.Errors.Add(If(DigitsOnly.IsMatch(token.Replace("円", "").Replace("@", "")), $"{place}金額「{token}」が大きすぎます（上限 {MaxUnitYen:#,0}円）", $"{place}金額「{token}」は読めません"))
                         ElseIf Not IsValidUnit(value) Then
                             result.Errors.Add(If(value > MaxUnitYen, $"{place}金額「{token}」が大きすぎます（上限 {MaxUnitYen:#,0}円）", $"{place}金額「{token}」は100円単位で書いてください"))
                         ElseIf amount.HasValue Then
