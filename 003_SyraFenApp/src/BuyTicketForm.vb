@@ -564,6 +564,11 @@ Friend NotInheritable Class BuyTicketForm
                                                               .Boats = r.Selected()}).ToList()
 
         _inputPanel.Controls.Clear()
+        ' Each row's line is made anew below, so the old ones are disposed (the text box and
+        ' the wheel's pattern list and multi box are kept).
+        For Each r In _rows
+            r.Buttons(0).Parent.Dispose()
+        Next
         _rows.Clear()
 
         Dim bt = SelectedBetType
@@ -712,6 +717,7 @@ Friend NotInheritable Class BuyTicketForm
         ' the multi box is not in _rows, so it stays.
         For Each r In _rows.ToList()
             _inputPanel.Controls.Remove(r.Buttons(0).Parent)
+            r.Buttons(0).Parent.Dispose()
             _rows.Remove(r)
         Next
         AddWheelRows()

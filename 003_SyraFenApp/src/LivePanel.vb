@@ -439,6 +439,11 @@ Friend NotInheritable Class LivePanel
             _placeholder.Visible = True
             RaiseEvent LogMessage(Me, "[注意] WebView2 ランタイムが見つからないため、ライブ映像を画面の中に映せません。")
             Return
+        Catch
+            ' Any other failure leaves no half-built view in the body; Sync reports it, and a
+            ' later Sync tries again.
+            web.Dispose()
+            Throw
         End Try
 
         Dim settings = web.CoreWebView2.Settings

@@ -714,6 +714,9 @@ Partial Friend NotInheritable Class MainForm
         _monitor.FocusRace = Nothing
         _raceList.SetRaces(Array.Empty(Of RaceInfo)())
         _venueStripKey = ""
+        For Each old In _venueStrip.Controls.Cast(Of Control)().ToList()
+            old.Dispose()
+        Next
         _venueStrip.Controls.Clear()
         ShowRaceHeader(Nothing)
         _grid.SetRows(New List(Of OddsRow)())
@@ -726,6 +729,9 @@ Partial Friend NotInheritable Class MainForm
     Protected Overrides Async Sub OnFormClosing(e As FormClosingEventArgs)
         MyBase.OnFormClosing(e)
         If _shutdownDone Then Return   ' 片付けたあとの終了はそのまま通す
+        ' An owned window (a purchase in progress) or a handler refused the close: everything
+        ' keeps running.
+        If e.Cancel Then Return
         ' Cancel the first close before the first Await. Once this Async Sub yields, WinForms has
         ' already acted on e.Cancel, so setting it later would let the form close with the monitor
         ' still running.
@@ -914,6 +920,10 @@ Partial Friend NotInheritable Class MainForm
         _venueStripKey = key
 
         _venueStrip.SuspendLayout()
+        ' The old buttons are disposed, so their handles and handlers do not pile up.
+        For Each old In _venueStrip.Controls.Cast(Of Control)().ToList()
+            old.Dispose()
+        Next
         _venueStrip.Controls.Clear()
         For Each v In venues
             ' An empty grade or "一般" adds nothing to the label. Any other grade is appended after
@@ -967,6 +977,9 @@ Partial Friend NotInheritable Class MainForm
         ' When every venue button is checked, the set is left empty instead of listing every
         ' venue. Only a partial selection is written out.
         If enabled.Count < cbs.Count Then _settings.Monitor.EnabledVenues.UnionWith(enabled)
+        ' With every button unchecked the set holds only 0, which is no venue, since an empty
+        ' set would enable them all.
+        If enabled.Count = 0 Then _settings.Monitor.EnabledVenues.Add(0)
         ' レース一覧は「監視する開催場」だけ。場を外すと、その場のレースは一覧から外れます。
         RefreshRaceList()
     End Sub

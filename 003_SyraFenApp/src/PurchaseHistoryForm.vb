@@ -48,6 +48,8 @@ Friend NotInheritable Class PurchaseHistoryForm
     ''' </summary>
     Private ReadOnly _uiTimer As New Timer() With {.Interval = 2000}
     Private _fetching As Boolean
+    ''' <summary>The ledger entries the grid shows, so the timer rebuilds it only when they change.</summary>
+    Private _shownEntries As List(Of LedgerEntry)
 
     Public Sub New(ledger As PurchaseLedger, clock As IClock, day As Date,
                    onSelectRace As Action(Of RaceKey),
@@ -94,7 +96,8 @@ Friend NotInheritable Class PurchaseHistoryForm
         Controls.Add(_split)
         Controls.Add(header)
 
-        AddHandler _uiTimer.Tick, Sub() Rebuild()
+        ' Rows are rebuilt only when the ledger changed, so the scroll position and selection stay.
+        AddHandler _uiTimer.Tick, Sub() If Not New HashSet(Of LedgerEntry)(_shownEntries).SetEquals(_ledger.Entries(_datePicker.Value.Date)) Then Rebuild()
     End Sub
 
     Private Sub BuildLedgerSection(host As Control)
@@ -233,6 +236,7 @@ Friend NotInheritable Class PurchaseHistoryForm
         Dim day = _datePicker.Value.Date
         ' Newest orders are listed first.
         Dim entries = _ledger.Entries(day).OrderByDescending(Function(e) e.Time).ToList()
+        _shownEntries = entries
         _grid.SuspendLayout()
         _grid.Rows.Clear()
         For Each entry In entries

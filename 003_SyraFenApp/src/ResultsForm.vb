@@ -286,6 +286,10 @@ Partial Friend NotInheritable Class ResultsForm
         If _venueKey IsNot Nothing AndAlso key = _venueKey Then Return
         _venueKey = key
         _venueStrip.SuspendLayout()
+        ' The old toggles are disposed, so their handles and handlers do not pile up.
+        For Each old In _venueStrip.Controls.Cast(Of Control)().ToList()
+            old.Dispose()
+        Next
         _venueStrip.Controls.Clear()
         For Each jcd In ordered
             ' Venues known only from results have no entry in the programme, so they get no
@@ -501,13 +505,15 @@ Partial Friend NotInheritable Class ResultsForm
 
     ''' <summary>
     ''' Only one fetch runs at a time. The flag is read and set on the UI thread, so a second
-    ''' click while a fetch is in flight does nothing.
+    ''' click while a fetch is in flight does nothing; a date picked meanwhile is fetched when
+    ''' it ends.
     ''' </summary>
     Private Async Sub StartRefresh()
         If _refreshing Then Return
         _refreshing = True
+        Dim day = _datePicker.Value.Date
         Try
-            Await Task.Run(Function() _service.RefreshAsync(_datePicker.Value.Date, _cts.Token))
+            Await Task.Run(Function() _service.RefreshAsync(day, _cts.Token))
         Catch ex As OperationCanceledException
         Finally
             _refreshing = False
@@ -515,5 +521,7 @@ Partial Friend NotInheritable Class ResultsForm
             ' finished, failed or was cancelled.
             _dirty = True
         End Try
+        ' A date picked while that fetch ran gets its own fetch now.
+        If Not IsDisposed AndAlso _datePicker.Value.Date <> day Then RefreshNow()
     End Sub
 End Class

@@ -11,6 +11,8 @@ Friend NotInheritable Class TeleboatForm
     Private ReadOnly _votePassword As New TextBox()
     Private ReadOnly _status As New Label()
     Private ReadOnly _actionButtons As New List(Of Button)
+    ''' <summary>Set with a failure message, so the next UpdateStatus leaves it in place.</summary>
+    Private _keepStatusOnce As Boolean
 
     Public Sub New(browser As TeleboatBrowser)
         _browser = browser
@@ -172,6 +174,7 @@ Friend NotInheritable Class TeleboatForm
             _browser.UseCredentialsForRedaction(credentials)
         Catch ex As Exception When TypeOf ex Is System.Security.Cryptography.CryptographicException OrElse TypeOf ex Is System.IO.IOException
             _status.Text = "保存済みのログイン情報を読めませんでした（別の Windows ユーザーで保存した可能性があります）。入力し直してください。"
+            _keepStatusOnce = True
         End Try
     End Sub
 
@@ -214,10 +217,11 @@ Friend NotInheritable Class TeleboatForm
     End Function
 
     Private Sub UpdateStatus()
-        ' The failure message from LoginAutoAsync starts with this text. Returning here keeps
-        ' it visible after RunGuardedAsync calls UpdateStatus in its Finally block, which
-        ' would otherwise replace it with the plain browser state.
-        If _status.Text.StartsWith("自動入力では") Then
+        ' A failure message (LoginAutoAsync, LoadCredentials) sets this flag. Returning here once
+        ' keeps it visible after the UpdateStatus that follows it (RunGuardedAsync's Finally
+        ' block, or the constructor); the next one shows the browser state again.
+        If _keepStatusOnce Then
+            _keepStatusOnce = False
             Return
         End If
         If _browser.IsLoggedIn Then
@@ -266,6 +270,7 @@ Friend NotInheritable Class TeleboatForm
         Dim ok = Await _browser.LoginAsync(credentials, 30)
         If Not ok Then
             _status.Text = "自動入力ではログインできませんでした。ブラウザで手動ログインし、「手動でログイン」を押してください。"
+            _keepStatusOnce = True
         End If
     End Function
 

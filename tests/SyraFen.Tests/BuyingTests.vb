@@ -118,11 +118,16 @@ Public Class BuyingTests
             Dim key As New RaceKey(StandIn.Today, StandIn.Site.RaceSite.Venues(StandIn.Today)(2), 3)
             Dim order As New BetOrder With {.Race = key, .BetType = BetType.Win, .UnitYen = 300, .Combinations = {"1", "2"}.ToList()}
             ledger.Append(PurchaseLedger.FromOrder(order, False, LedgerStatus.Confirmed, DateTime.Now))
+            ledger.Append(PurchaseLedger.FromOrder(New BetOrder With {.Race = key, .BetType = BetType.Place, .UnitYen = 100, .Combinations = {"3"}.ToList()}, False, LedgerStatus.Prepared, DateTime.Now))
             Ui.Run(Sub() w.Tool("購入記録").PerformClick())
             Dim history = w.Part(Of PurchaseHistoryForm)("_purchaseHistoryForm")
             Dim grid = Ui.Field(Of DataGridView)(history, "_grid")
             Dim count = ledger.Entries(StandIn.Today).Count
             Assert.True(Await Ui.WaitFor(Function() grid.Rows.Count = count, 10))
+            ' The 2-second refresh leaves an unchanged ledger's rows, and so the selection, alone.
+            Ui.Run(Sub() grid.Rows(count - 1).Selected = True)
+            Await Task.Delay(2500)
+            Assert.True(Ui.Run(Function() grid.Rows(count - 1).Selected))
             Assert.Contains(Ui.Run(Function() grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CType(r.Tag, LedgerEntry).OrderId).ToList()), Function(id) id = order.OrderId)
             Dim placed = ledger.Entries(StandIn.Today).Where(Function(e) e.Status = LedgerStatus.Confirmed).ToList()
             Assert.Contains($"成立: {placed.Count}件 計 {placed.Sum(Function(e) e.TotalYen):#,0}円", Ui.Run(Function() Ui.Field(Of Label)(history, "_summary").Text))

@@ -74,8 +74,12 @@ Public Class ResultsTests
             Ui.Run(Sub() w.Tool("レース結果").PerformClick())
             Dim form = w.Part(Of ResultsForm)("_resultsForm")
             Dim grid = Ui.Run(Function() Ui.Field(Of DataGridView)(form, "_grid"))
-            Ui.Run(Sub() Ui.Field(Of DateTimePicker)(form, "_datePicker").Value = StandIn.Today.AddDays(-1))
-            Assert.True(Await Ui.WaitFor(Function() grid.Rows.Count = 48, 60), "yesterday's 48 results")
+            ' Yesterday is picked while the fetch of an earlier day is still reading its races.
+            Dim picker = Ui.Run(Function() Ui.Field(Of DateTimePicker)(form, "_datePicker"))
+            Ui.Run(Sub() picker.Value = StandIn.Today.AddDays(-3))
+            Assert.True(Await StandIn.WaitUntil(Function() w.Part(Of ResultsService)("_results").PendingDetails(StandIn.Today.AddDays(-3)) > 0, 30))
+            Ui.Run(Sub() picker.Value = StandIn.Today.AddDays(-1))
+            Assert.True(Await Ui.WaitFor(Function() grid.Rows.Count = 48, 90), "yesterday's 48 results")
             Assert.Contains("表示 48 レース", Ui.Run(Function() Ui.Field(Of Label)(form, "_summary").Text))
             Assert.Contains("最終更新", Ui.Run(Function() Ui.Field(Of Label)(form, "_status").Text))
 
