@@ -49,7 +49,7 @@ Friend NotInheritable Class PurchaseHistoryForm
     Private ReadOnly _uiTimer As New Timer() With {.Interval = 2000}
     Private _fetching As Boolean
     ''' <summary>The ledger entries the grid shows, so the timer rebuilds it only when they change.</summary>
-    Private _shownEntries As List(Of LedgerEntry)
+    Private _shownEntries As HashSet(Of LedgerEntry)
 
     Public Sub New(ledger As PurchaseLedger, clock As IClock, day As Date,
                    onSelectRace As Action(Of RaceKey),
@@ -97,7 +97,7 @@ Friend NotInheritable Class PurchaseHistoryForm
         Controls.Add(header)
 
         ' Rows are rebuilt only when the ledger changed, so the scroll position and selection stay.
-        AddHandler _uiTimer.Tick, Sub() If Not New HashSet(Of LedgerEntry)(_shownEntries).SetEquals(_ledger.Entries(_datePicker.Value.Date)) Then Rebuild()
+        AddHandler _uiTimer.Tick, Sub() If Not _shownEntries.SetEquals(_ledger.Entries(_datePicker.Value.Date)) Then Rebuild()
     End Sub
 
     Private Sub BuildLedgerSection(host As Control)
@@ -236,7 +236,7 @@ Friend NotInheritable Class PurchaseHistoryForm
         Dim day = _datePicker.Value.Date
         ' Newest orders are listed first.
         Dim entries = _ledger.Entries(day).OrderByDescending(Function(e) e.Time).ToList()
-        _shownEntries = entries
+        _shownEntries = New HashSet(Of LedgerEntry)(entries)
         _grid.SuspendLayout()
         _grid.Rows.Clear()
         For Each entry In entries

@@ -446,10 +446,11 @@ Namespace Purchase
                 For Each token In tokens
                     If token.EndsWith("円") OrElse token.StartsWith("@") Then
                         Dim value As Integer
+                        Dim number = token.Replace("円", "").Replace("@", "")
                         ' A value outside Integer's range fails to parse here and is reported
                         ' against the upper limit; anything else that is not a number is unreadable.
-                        If Not Integer.TryParse(token.Replace("円", "").Replace("@", ""), value) Then
-                            result.Errors.Add(If(DigitsOnly.IsMatch(token.Replace("円", "").Replace("@", "")), $"{place}金額「{token}」が大きすぎます（上限 {MaxUnitYen:#,0}円）", $"{place}金額「{token}」は読めません"))
+                        If Not Integer.TryParse(number, value) Then
+                            result.Errors.Add(If(DigitsOnly.IsMatch(number), $"{place}金額「{token}」が大きすぎます（上限 {MaxUnitYen:#,0}円）", $"{place}金額「{token}」は読めません"))
                         ElseIf Not IsValidUnit(value) Then
                             result.Errors.Add(If(value > MaxUnitYen, $"{place}金額「{token}」が大きすぎます（上限 {MaxUnitYen:#,0}円）", $"{place}金額「{token}」は100円単位で書いてください"))
                         ElseIf amount.HasValue Then
