@@ -311,14 +311,16 @@ Public NotInheritable Class RaceSite
         Return sb.Append("</body></html>").ToString()
     End Function
 
-    ''' <summary>A small portrait: a coloured card with the racer number on it.</summary>
+    ''' <summary>
+    ''' A small portrait: a card coloured from the racer number. It draws no text: the server's threads
+    ''' would use Mono's font library beside the UI thread, and that library is not thread-safe.
+    ''' </summary>
     Private Shared Function Photo(toban As String) As Server.Reply
         Dim n = Integer.Parse(toban)
         Using bmp As New Bitmap(96, 128), g = Graphics.FromImage(bmp), ms As New IO.MemoryStream()
             g.Clear(Color.FromArgb(80 + n Mod 150, 90 + (n \ 3) Mod 140, 120 + (n \ 7) Mod 120))
             g.FillEllipse(Brushes.Bisque, 28, 20, 40, 48)
             g.FillRectangle(Brushes.DimGray, 18, 76, 60, 52)
-            g.DrawString(toban, SystemFonts.DefaultFont, Brushes.White, 30, 110)
             bmp.Save(ms, Imaging.ImageFormat.Jpeg)
             Return New Server.Reply With {.ContentType = "image/jpeg", .Body = ms.ToArray()}
         End Using
