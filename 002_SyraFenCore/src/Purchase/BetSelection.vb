@@ -371,7 +371,7 @@ Namespace Purchase
                     CheckBoats(Opponents, "相手", problems)
                     Dim axis = Valid(AxisBoats)
                     ' Out-of-range boats are reported by CheckBoats, so only in-range repeats count here.
-                    If axis.Length <> AxisBoats.Where(Function(b) b >= 1 AndAlso b <= 6).Count() Then problems.Add("軸に同じ艇が2回あります")
+                    If axis.Length <> AxisBoats.Where(Function(b) axis.Contains(b)).Count() Then problems.Add("軸に同じ艇が2回あります")
                     If axis.Length = 0 Then
                         problems.Add("軸の艇を選んでください")
                     ElseIf axis.Length >= size Then
