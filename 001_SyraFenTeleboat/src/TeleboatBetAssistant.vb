@@ -1,8 +1,8 @@
 Imports SyraFen.Core.Purchase
 
 ''' <summary>
-''' SubmittedVote decides the ledger state in PrepareAsync: True becomes ErrorHuman, False becomes
-''' ErrorCommunication.
+''' SubmittedVote decides the ledger state in PrepareAsync: True becomes Unknown, False becomes
+''' Failed.
 ''' </summary>
 Public NotInheritable Class TeleboatBetException
     Inherits Exception
@@ -96,13 +96,13 @@ Public NotInheritable Class TeleboatBetAssistant
 
         ' Line details win when they were read: there must be exactly one line per combination and
         ' every line must be ○. Example: orders with 2, 1 and 3 combinations give expectedCount 6,
-        ' so six ○ lines means Purchased and five means ErrorHuman. With no lines, only
+        ' so six ○ lines means Confirmed and five means Unknown. With no lines, only
         ' AcceptedCount is compared.
         Dim accepted As Boolean = If(r.Lines.Count > 0,
             (r.Lines.Count = expectedCount AndAlso r.AllAccepted),
             (r.AcceptedCount = expectedCount))
         ' A zero AcceptedCount is tolerated when the lines already prove acceptance. A nonzero
-        ' count that differs from expectedCount still falls through to ErrorHuman.
+        ' count that differs from expectedCount still falls through to Unknown.
         If accepted AndAlso (r.AcceptedCount = 0 OrElse r.AcceptedCount = expectedCount) Then
             Return New BetPrepareResult With {
                 .Status = LedgerStatus.Confirmed, .TotalYen = r.ConfirmTotalYen,
@@ -114,7 +114,7 @@ Public NotInheritable Class TeleboatBetAssistant
         Dim shortfalls As List(Of String) =
             r.Lines.Where(Function(l) Not l.Accepted).
             Select(Function(l) $"{l.Combination}（{l.ResultText}）").ToList()
-        ' ErrorHuman keeps the receipt number and confirm total so the user can check the
+        ' Unknown keeps the receipt number and confirm total so the user can check the
         ' purchase; nothing re-votes automatically.
         Return New BetPrepareResult With {
             .Status = LedgerStatus.Unknown, .TotalYen = r.ConfirmTotalYen,
@@ -136,7 +136,7 @@ Public NotInheritable Class TeleboatBetAssistant
         End If
 
         Dim note As String = ""
-        ' Downgrades the mode silently. The note then replaces the usual Entered message.
+        ' Downgrades the mode silently. The note then replaces the usual Prepared message.
         If mode <> VoteMode.PrepareOnly AndAlso Not cred.HasVotePassword Then
             ' 投票用パスワード未保存なら最後の「投票する」は自動で押せない。
             mode = VoteMode.PrepareOnly

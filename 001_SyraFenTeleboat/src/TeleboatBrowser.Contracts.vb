@@ -1,8 +1,6 @@
 Imports Microsoft.Playwright
-Imports SyraFen.Core.Aggregation
 
 Partial Public NotInheritable Class TeleboatBrowser
-    Implements IAsyncDisposable
 
     ''' <summary>
     ''' 契約一覧を読み取る。
@@ -21,10 +19,10 @@ Partial Public NotInheritable Class TeleboatBrowser
 
         Try
             Await ClosePopupMainAsync(page)    ' 開いている #popupMain を先に閉じる
-            Dim izanBtn = page.Locator("#gnavi02")  ' 投票メニューを開くボタン
-            Await izanBtn.WaitForAsync(New LocatorWaitForOptions() With {
+            Dim menuBtn = page.Locator("#gnavi02")  ' 投票メニューを開くボタン
+            Await menuBtn.WaitForAsync(New LocatorWaitForOptions() With {
                 .State = WaitForSelectorState.Visible, .Timeout = 15000})
-            Await izanBtn.ClickAsync()
+            Await menuBtn.ClickAsync()
             Dim tabContractBtn = page.Locator("#rcptlist_1")  ' 投票メニューの「契約一覧」タブへ
             Await tabContractBtn.WaitForAsync(New LocatorWaitForOptions() With {
                 .State = WaitForSelectorState.Visible, .Timeout = 10_000})
@@ -42,11 +40,10 @@ Partial Public NotInheritable Class TeleboatBrowser
                 Dim dataRows = page.Locator("#popupMain #dataList table tr")
                 Dim firstContractNo As String = ""
                 Dim rowCount As Integer = Await dataRows.CountAsync()
-                Dim visibleRowCount As Integer = rowCount - 1
 
                 ' Iterates every row index from 0 to rowCount - 1; with no rows the loop body
                 ' never runs.
-                For r = 0 To visibleRowCount
+                For r = 0 To rowCount - 1
                     Dim cellTexts As IReadOnlyList(Of String) =
                         Await dataRows.Nth(r).Locator("td").AllInnerTextsAsync()
                     Dim entry As TeleboatContractEntry = ParseContractRow(cellTexts)
@@ -62,13 +59,13 @@ Partial Public NotInheritable Class TeleboatBrowser
                 Next
 
                 ' 次へボタンが無い、または無効（最終ページ）なら終了
-                Dim nextBtn2 = page.Locator("#contractNextPageButton a")
-                If Await nextBtn2.CountAsync() = 0 Then Exit Do
-                Dim btnClass As String = Await nextBtn2.GetAttributeAsync("class")
+                Dim nextBtn = page.Locator("#contractNextPageButton a")
+                If Await nextBtn.CountAsync() = 0 Then Exit Do
+                Dim btnClass As String = Await nextBtn.GetAttributeAsync("class")
                 If btnClass IsNot Nothing AndAlso btnClass.Contains("off") Then Exit Do
 
                 ' 次ページへ
-                Await nextBtn2.ClickAsync()
+                Await nextBtn.ClickAsync()
                 ' The click returns before the new page renders; waiting for the first contract to
                 ' change stops the same page from being read again.
                 Dim changed As Boolean = Await WaitForFirstContractChangeAsync(page, firstContractNo)

@@ -37,13 +37,13 @@ Partial Public NotInheritable Class TeleboatBrowser
             .Timeout = waitSeconds * 1000
         })
         Await _loginPage.Locator("#loginButton").ClickAsync()
-        Dim observer As IPage = Nothing
+        Dim popup As IPage = Nothing
         Try
-            observer = Await popupTask
+            popup = Await popupTask
             ' Whatever is left of the budget, never under 1 s; e.g. waitSeconds 30 with 29.5 s
             ' spent gives 500, raised to 1000 ms.
             Dim remaining = Math.Max(1000, waitSeconds * 1000 - CInt(sw.ElapsedMilliseconds))
-            Await observer.WaitForURLAsync(Function(url) _voteScreenUrlRegex.IsMatch(url), New PageWaitForURLOptions With {
+            Await popup.WaitForURLAsync(Function(url) _voteScreenUrlRegex.IsMatch(url), New PageWaitForURLOptions With {
                 .Timeout = remaining,
                 .WaitUntil = WaitUntilState.DOMContentLoaded
             })
@@ -56,21 +56,21 @@ Partial Public NotInheritable Class TeleboatBrowser
             Log($"投票画面が開くまで {sw.Elapsed.TotalSeconds:0} 秒かかりました。", False)
         End If
 
-        Return Await FinishLoginAsync(observer)
+        Return Await FinishLoginAsync(popup)
     End Function
 
     ' reCAPTCHA が有効なら、anchor iframe が現れて読み込まれるまで（最大 15 秒）待ち、
     ' さらに少し待ってから入力欄に触れる。
     Private Async Function WaitForRecaptchaAsync() As Task
-        Dim loaded As Boolean
+        Dim recaptchaEnabled As Boolean
         Try
             ' Wait unless the page explicitly sets isRecaptchaEnable to false; a failed evaluation
             ' also counts as enabled.
-            loaded = Await _loginPage.EvaluateAsync(Of Boolean)("() => !(window.BOAT && BOAT.attribute && BOAT.attribute.isRecaptchaEnable === false)")
+            recaptchaEnabled = Await _loginPage.EvaluateAsync(Of Boolean)("() => !(window.BOAT && BOAT.attribute && BOAT.attribute.isRecaptchaEnable === false)")
         Catch ex As PlaywrightException
-            loaded = True
+            recaptchaEnabled = True
         End Try
-        If Not loaded Then Return
+        If Not recaptchaEnabled Then Return
         Dim recaptchaSw = Stopwatch.StartNew()
         Dim anchor As IFrame = Nothing
         Do

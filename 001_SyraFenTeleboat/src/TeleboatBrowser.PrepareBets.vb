@@ -4,7 +4,6 @@ Imports SyraFen.Core.Models
 Imports SyraFen.Core.Purchase
 
 Partial Public NotInheritable Class TeleboatBrowser
-    Implements IAsyncDisposable
 
     ''' <summary>
     ''' Orders must be non-empty and share one race, since only the first order's race is
@@ -86,9 +85,9 @@ Partial Public NotInheritable Class TeleboatBrowser
             Dim popup As ILocator = page.Locator("#popupMain")
             If Await popup.CountAsync() = 0 Then Exit Function
 
-            Dim shown As String = Await popup.GetAttributeAsync("style")
+            Dim style As String = Await popup.GetAttributeAsync("style")
             ' A missing style, or one without "display: block", counts as closed.
-            If shown Is Nothing OrElse Not shown.Contains("display: block") Then Exit Function
+            If style Is Nothing OrElse Not style.Contains("display: block") Then Exit Function
 
             ' 前回開いたままの契約一覧／残高照会等を閉じる。購入ボタンを埋もれさせない
             Log("前回開いたままのポップアップ（契約一覧・残高照会等）を閉じます。", False)

@@ -3,7 +3,6 @@ Imports Microsoft.Playwright
 Imports SyraFen.Core.Models
 
 Partial Public NotInheritable Class TeleboatBrowser
-    Implements IAsyncDisposable
 
     Private Async Function SelectJyoAsync(page As IPage, jyoCode As Integer, ct As Threading.CancellationToken) As Task
         Dim name = VenueCatalog.VenueName(jyoCode)
@@ -65,11 +64,11 @@ Partial Public NotInheritable Class TeleboatBrowser
     End Function
 
     Private Async Function SelectNormalModeAsync(page As IPage, ct As Threading.CancellationToken) As Task
-        Dim avail = page.Locator("#betway1")
-        Await avail.WaitForAsync(New LocatorWaitForOptions With {.State = WaitForSelectorState.Visible, .Timeout = 10000})
-        Dim cls = Await avail.GetAttributeAsync("class")
+        Dim normalModeTab = page.Locator("#betway1")
+        Await normalModeTab.WaitForAsync(New LocatorWaitForOptions With {.State = WaitForSelectorState.Visible, .Timeout = 10000})
+        Dim cls = Await normalModeTab.GetAttributeAsync("class")
         If Not (cls IsNot Nothing AndAlso cls.Contains("current")) Then
-            Await avail.ClickAsync()
+            Await normalModeTab.ClickAsync()
         End If
         ' The entry table is awaited even when no click happened, so the form is ready before bets
         ' are entered.

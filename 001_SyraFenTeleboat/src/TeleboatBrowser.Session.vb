@@ -5,7 +5,6 @@ Imports System.Threading
 Imports Microsoft.Playwright
 
 Partial Public NotInheritable Class TeleboatBrowser
-    Implements IAsyncDisposable
 
     ''' <summary>
     ''' ブラウザでログインされるのを待ち、投票画面が開いていることを確認する。

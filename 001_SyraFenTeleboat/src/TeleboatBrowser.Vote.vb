@@ -3,7 +3,6 @@ Imports Microsoft.Playwright
 Imports SyraFen.Core.Purchase
 
 Partial Public NotInheritable Class TeleboatBrowser
-    Implements IAsyncDisposable
 
     ''' <summary>
     ''' Applies the window state to each distinct browser window through CDP. A failure on one
@@ -14,7 +13,7 @@ Partial Public NotInheritable Class TeleboatBrowser
             Log($"ウィンドウの表示切り替え（{state}）をスキップしました（ブラウザ未起動）。", True)
             Return
         End If
-        Dim opened As New HashSet(Of Integer)
+        Dim handledWindowIds As New HashSet(Of Integer)
         Dim changed As Integer = 0
         ' Takes a snapshot so that pages opening or closing during the awaits do not disturb
         ' the loop.
@@ -25,7 +24,7 @@ Partial Public NotInheritable Class TeleboatBrowser
                 Dim win As Nullable(Of System.Text.Json.JsonElement) = Await session.SendAsync("Browser.getWindowForTarget", Nothing)
                 Dim windowId As Integer = win.Value.GetProperty("windowId").GetInt32()
                 ' Several pages can share one window, so each windowId is changed only once.
-                If Not opened.Add(windowId) Then
+                If Not handledWindowIds.Add(windowId) Then
                     Await session.DetachAsync()
                     Continue For
                 End If
@@ -49,15 +48,15 @@ Partial Public NotInheritable Class TeleboatBrowser
 
     ''' <summary>
     ''' 買い目リストをまとめて入力し、必要に応じて購入金額の確認まで進めます。
-    ''' mode = DontVote: 金額確認まで。mode = ConfirmPassword: パスワードまで入力。
-    ''' mode = Execute: 最後の「投票する」まで押します。
+    ''' mode = PrepareOnly: 金額確認まで。mode = DryRun: パスワードまで入力。
+    ''' mode = Submit: 最後の「投票する」まで押します。
     ''' </summary>
     Public Async Function VoteAsync(cred As TeleboatCredentials, orders As IReadOnlyList(Of BetOrder), mode As VoteMode, ct As CancellationToken) As Task(Of TeleboatBetResult)
         ' Rejects a null or empty list, and also a list whose orders all have no combinations.
         If orders Is Nothing OrElse orders.Count = 0 OrElse orders.All(Function(o) o.Combinations.Count = 0) Then
             Throw New TeleboatBetException("買い目がありません。", False)
         End If
-        ' Every mode except DontVote needs the vote password.
+        ' Every mode except PrepareOnly needs the vote password.
         If mode <> VoteMode.PrepareOnly AndAlso Not cred.HasVotePassword Then
             Throw New TeleboatBetException("投票用パスワードが保存されていません。", False)
         End If
@@ -82,7 +81,7 @@ Partial Public NotInheritable Class TeleboatBrowser
                         Await FillConfirmFormAsync(VotePage, result.ConfirmTotalYen, cred.VotePassword)
                         Log($"[動作確認] 購入金額（{result.ConfirmTotalYen:#,0}円）と投票用パスワードまで入れました。「投票する」は押しません。", False)
                         ' Empties the password field again so it does not stay filled.
-                        Await VotePage.Locator("#betconfForm input#pass", Nothing).FillAsync("", Nothing)
+                        Await VotePage.Locator("#betconfForm input#pass").FillAsync("")
                     Case VoteMode.Submit
                         ' Passes the total combination count. For example, orders with 3 and 2
                         ' combinations give 5.
@@ -126,9 +125,7 @@ Partial Public NotInheritable Class TeleboatBrowser
                 Await RestoreAsync()
                 Await VotePage.BringToFrontAsync()
             End If
-#Disable Warning CA2007
             Return result
-#Enable Warning CA2007
         Finally
             ' WaitAsync sits outside this Try, so a cancelled wait never releases a lock it
             ' did not take.

@@ -1,7 +1,6 @@
 Imports Microsoft.Playwright
 
 Partial Public NotInheritable Class TeleboatBrowser
-    Implements IAsyncDisposable
 
     ''' <summary>
     ''' 現在のページが結果を含むページ（result.do）かどうかを判定する。

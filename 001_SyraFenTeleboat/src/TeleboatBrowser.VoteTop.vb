@@ -6,7 +6,6 @@ Imports Microsoft.Playwright
 Imports SyraFen.Core
 
 Partial Public NotInheritable Class TeleboatBrowser
-    Implements IAsyncDisposable
 
     ''' <summary>
     ''' ベット入力トップ（券種タブ /bet/selectBetTypeAction）に移動して投票準備する。
