@@ -8,7 +8,7 @@ Imports SyraFen.Core.Models
 
 Namespace Boatrace
 ''' <summary>
-''' BOATRACE公式サイトの静的HTMLをパース（移植計画書 第4章3、7、8章②）。
+''' BOATRACE公式サイトの静的HTMLをパース。
 ''' 非同期取得を行わない純粋関数群で、各ページのモデル化もここで行う。
 ''' </summary>
 Public Module BoatraceParsers
@@ -74,7 +74,7 @@ Public Module BoatraceParsers
     End Function
 
     ''' <summary>
-    ''' 開催一覧からraceDateと一致する開催だけを抽出する（計画書3、7章②）。
+    ''' 開催一覧からraceDateと一致する開催だけを抽出する。
     ''' 骨格: div.table1 tbody ごとに1開催、1行目のセルから発売状況・グレード・時間帯・期間を読む。
     ''' </summary>
     Public Function ParseVenueList(html As String, raceDate As Date) As IReadOnlyList(Of VenueDay)
@@ -132,7 +132,7 @@ Public Module BoatraceParsers
     End Function
 
     ''' <summary>
-    ''' 1開催=1ページの当日一覧を1R〜12Rへ分解する（計画書3、7章②4）。
+    ''' 1開催=1ページの当日一覧を1R〜12Rへ分解する。
     ''' 骨格: 1列目=レース、2列目=締切時刻、3列目=発売状況、4〜9列目=艇1〜6。
     ''' </summary>
     Public Function ParseVenueRaces(html As String, raceDate As Date, jcd As Integer) As IReadOnlyList(Of RaceInfo)
@@ -180,7 +180,7 @@ Public Module BoatraceParsers
         Return result
     End Function
 
-    ''' <summary>発売状況の文字列をRaceSaleStatusに分類する（骨格: 発売状況の分類の表）。</summary>
+    ''' <summary>発売状況の文字列をRaceSaleStatusに分類する。</summary>
     Public Function ClassifyStatus(statusText As String) As RaceSaleStatus
         Dim s As String = If(statusText, "")
         ' Order matters: "発売中止" also contains "発売中", so the cancel check must run before the
@@ -206,7 +206,7 @@ Public Module BoatraceParsers
     End Function
 
     ''' <summary>
-    ''' 出走表を1艇ずつパースし、艇番昇順で返す（計画書3、7章③）。
+    ''' 出走表を1艇ずつパースし、艇番昇順で返す。
     ''' 骨格: tbodyごとに艇番 → 級別・選手名 → 支部/出身/年齢/体重 → F/L・平均ST →
     ''' 全国勝率・2連対率 → 当地勝率・2連対率 → モーター → ボート。
     ''' </summary>
@@ -296,8 +296,7 @@ Public Module BoatraceParsers
     End Function
 
     ''' <summary>
-    ''' 直前情報から出走表にない項目（展示タイム・チルト・体重調整・スタート展示など）を抽出する
-    ''' （計画書3、7章③の後半）。
+    ''' 直前情報から出走表にない項目（展示タイム・チルト・体重調整・スタート展示など）を抽出する。
     ''' 骨格: tbody.is-fs12（1行目〜艇、3行目〜体重調整）、div.table1_boatImage1（スタート展示）、
     ''' div.weather1（天候情報）。
     ''' </summary>
@@ -309,32 +308,32 @@ Public Module BoatraceParsers
             Dim rows As List(Of IElement) = tbody.QuerySelectorAll("tr").ToList()
             ' rows(2) is read below, so tables with fewer than three rows are skipped.
             If rows.Count < 3 Then Continue For
-            Dim boatCellsH As List(Of IElement) = rows(0).Children.
+            Dim boatRowCells As List(Of IElement) = rows(0).Children.
                 Where(Function(c) c.LocalName = "td").ToList()
-            If boatCellsH.Count < 8 Then Continue For
+            If boatRowCells.Count < 8 Then Continue For
             Dim boat As Integer
-            If Not Integer.TryParse(ToHalfWidth(NormalizeSpaces(boatCellsH(0).TextContent)), boat) Then Continue For
+            If Not Integer.TryParse(ToHalfWidth(NormalizeSpaces(boatRowCells(0).TextContent)), boat) Then Continue For
             If boat < 1 OrElse boat > 6 Then Continue For
             Dim item As New BeforeInfoBoat() With {.Boat = boat}
-            Dim tobanLink = boatCellsH(1).QuerySelector("a[href*='toban=']")
+            Dim tobanLink = boatRowCells(1).QuerySelector("a[href*='toban=']")
             If tobanLink IsNot Nothing Then
                 Dim tm As Match = TobanRegex.Match(tobanLink.GetAttribute("href"))
                 If tm.Success Then item.Toban = tm.Groups(1).Value
             End If
-            item.WeightKg = Num(NormalizeSpaces(boatCellsH(3).TextContent).Replace("kg", ""))
-            item.ExhibitionTime = Num(NormalizeSpaces(boatCellsH(4).TextContent))
-            item.Tilt = Num(NormalizeSpaces(boatCellsH(5).TextContent))
-            item.NewPropeller = NormalizeSpaces(boatCellsH(6).TextContent).Contains("新")
+            item.WeightKg = Num(NormalizeSpaces(boatRowCells(3).TextContent).Replace("kg", ""))
+            item.ExhibitionTime = Num(NormalizeSpaces(boatRowCells(4).TextContent))
+            item.Tilt = Num(NormalizeSpaces(boatRowCells(5).TextContent))
+            item.NewPropeller = NormalizeSpaces(boatRowCells(6).TextContent).Contains("新")
             '部品交換は「新」の有無だけでなく具体名（ペラ、リング、キャブレターなど）を
             '丸ごと保持する（直前情報でデータが何を反映しているかの確認に必須）。
-            For Each liEl In boatCellsH(7).QuerySelectorAll("li")
+            For Each liEl In boatRowCells(7).QuerySelectorAll("li")
                 Dim partName As String = NormalizeSpaces(liEl.TextContent)
                 If partName.Length > 0 Then item.PartsChanges.Add(partName)
             Next
-            Dim boatCells2 As List(Of IElement) = rows(2).Children.
+            Dim weightRowCells As List(Of IElement) = rows(2).Children.
                 Where(Function(c) c.LocalName = "td").ToList()
-            If boatCells2.Count >= 3 Then
-                item.AdjustWeightKg = Num(NormalizeSpaces(boatCells2(0).TextContent))
+            If weightRowCells.Count >= 3 Then
+                item.AdjustWeightKg = Num(NormalizeSpaces(weightRowCells(0).TextContent))
             End If
             info.Boats.Add(item)
         Next
@@ -557,19 +556,19 @@ Public Module BoatraceParsers
         Public Property State As OddsPageState
         Public Property SiteUpdatedAt As TimeSpan?
         Public Property Snapshots As New List(Of OddsSnapshot)()
-        ''' <summary>このページの「締切予定時刻」行から読んだ、列順の番号ごとの締切予定時刻（計画書5章）。</summary>
+        ''' <summary>このページの「締切予定時刻」行から読んだ、列順の番号ごとの締切予定時刻。</summary>
         Public Property Deadlines As New Dictionary(Of Integer, Date)()
     End Class
 
     ''' <summary>
-    ''' オッズページ1枚をパースし、券種ごとの値スナップショットにする（計画書3、7章②3、8章②）。
+    ''' オッズページ1枚をパースし、券種ごとの値スナップショットにする。
     ''' セルが無い券種は全組番を「未発売」として扱う。
     ''' </summary>
     Public Function ParseOddsPage(page As OddsPage, html As String, race As RaceKey,
                                   fetchedAt As Date) As OddsPageResult
         Dim doc As IDocument = ParseDocument(html)
         Dim result As New OddsPageResult()
-        'ページ種別の判定（計画書3、7章②3）
+        'ページ種別の判定
         Dim closedMark = doc.QuerySelector("p.tab4_time")
         Dim updateMark = doc.QuerySelector("p.tab4_refreshText")
         ' The closed marker takes precedence over the refresh marker.
@@ -587,11 +586,11 @@ Public Module BoatraceParsers
         Else
             result.State = OddsPageState.NoData
         End If
-        '「締切予定時刻」行（計画書5章）をすべてのページで読む。
+        '「締切予定時刻」行をすべてのページで読む。
         ParseDeadlineHeader(doc, race.RaceDate, result.Deadlines)
         For Each section In OddsPageInfo.Sections(page)
-            Dim combinations As IReadOnlyList(Of String) = BetTypeInfo.PageOrderCombinations(section.Item1)
-            Dim table = FindSectionTable(doc, section.Item2)
+            Dim combinations As IReadOnlyList(Of String) = BetTypeInfo.PageOrderCombinations(section.BetType)
+            Dim table = FindSectionTable(doc, section.Heading)
             Dim oddsCells As IList(Of IElement) = If(table Is Nothing,
                 New List(Of IElement)(), table.QuerySelectorAll("td.oddsPoint").ToList())
             Dim values As New Dictionary(Of String, OddsValue)()
@@ -608,7 +607,7 @@ Public Module BoatraceParsers
                 ' rather than silently shifting every value onto the wrong combination.
                 If oddsCells.Count <> combinations.Count Then
                     Throw New BoatraceParseException(
-                        $"{BetTypeInfo.DisplayName(section.Item1)}の表のセル数が想定と違います" &
+                        $"{BetTypeInfo.DisplayName(section.BetType)}の表のセル数が想定と違います" &
                         $"（{oddsCells.Count}件、想定{combinations.Count}件）。{race.DisplayName}")
                 End If
                 For i As Integer = 0 To combinations.Count - 1
@@ -617,7 +616,7 @@ Public Module BoatraceParsers
                     values(combinations(i)) = OddsValue.Parse(oddsCells(i).TextContent)
                 Next
             End If
-            result.Snapshots.Add(New OddsSnapshot(race, section.Item1, fetchedAt, sectionState,
+            result.Snapshots.Add(New OddsSnapshot(race, section.BetType, fetchedAt, sectionState,
                                                   result.SiteUpdatedAt, values))
         Next
         ' The page has no odds yet only when none of its sections has a table.

@@ -181,7 +181,7 @@ Namespace Monitoring
                     Next
                 End If
 
-                Dim others As New List(Of (FetchWork, TimeSpan))
+                Dim others As New List(Of (Work As FetchWork, TimeToClose As TimeSpan))
                 For Each r In _races.Values
                     If focusRace IsNot Nothing AndAlso r.Key = focusRace.Key Then Continue For
                     ' The venue filter and the cancelled check do not apply to the focus race.
@@ -214,7 +214,7 @@ Namespace Monitoring
                 ' Background work is ordered by nearest deadline. Races already past their
                 ' deadline sort last, so pre-deadline fetches win the per-tick cap. Focus work was
                 ' added first and so always leads.
-                result.AddRange(others.OrderBy(Function(b) If(b.Item2 < TimeSpan.Zero, TimeSpan.MaxValue, b.Item2)).Select(Function(b) b.Item1))
+                result.AddRange(others.OrderBy(Function(b) If(b.TimeToClose < TimeSpan.Zero, TimeSpan.MaxValue, b.TimeToClose)).Select(Function(b) b.Work))
             End SyncLock
             Return result
         End Function

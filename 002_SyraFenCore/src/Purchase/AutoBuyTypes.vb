@@ -4,7 +4,7 @@ Imports SyraFen.Core.Models
 
 Namespace Purchase
 
-    ''' <summary>購入台帳の1行。Phase1 では手動オートを含む全購入が記録され、
+    ''' <summary>購入台帳の1行。手動オートを含む全購入が記録され、
     ''' 面ごと合計予算・モーダルの「同じ面にすでに投票した買い目」の根拠になる。</summary>
     Public NotInheritable Class LedgerEntry
 

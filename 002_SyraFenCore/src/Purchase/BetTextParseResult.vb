@@ -1,6 +1,6 @@
 Namespace Purchase
-''' <summary>「買い目＝金額」入力テキストの解析結果（Phase 3-3）。
-''' 解析器（BetTextParser）はコア DLL 所属のため、結果クラスも同じコア DLL に置き、
+''' <summary>「買い目＝金額」入力テキストの解析結果。
+''' 解析器（BetSelection.ParseText）はコア DLL 所属のため、結果クラスも同じコア DLL に置き、
 ''' 呼び出し側（インターフェース層・テスト）が参照できるようにします。</summary>
 Public NotInheritable Class BetTextParseResult
     ''' <summary>

@@ -3,7 +3,7 @@ Imports SyraFen.Core.Infrastructure
 Imports SyraFen.Core.Models
 
 Namespace Purchase
-''' <summary>購入ガード（仕様 v3.2.2: 32, 44, 67 章）。
+''' <summary>購入ガード。
 ''' 「確定キーが押された時点の最新情報」で再検査する。
 ''' - 100円単位
 ''' - 点数上限
@@ -112,7 +112,7 @@ Public NotInheritable Class PurchaseGuard
             result.Reasons.Add($"1回の入力の上限を超えます（{total:#,0}円 > 上限{s.MaxPerRaceYen:#,0}円）")
         End If
 
-        ' 残高チェック（copy_specifications §32「購入可能額が足りない場合は、確認画面で購入不可」）
+        ' 残高チェック（購入可能額が足りない場合は、確認画面で購入不可）
         ' balanceYen が指定されている場合のみ検査する（未指定なら呼び出し側に委譲）
         If balanceYen.HasValue AndAlso total > balanceYen.Value Then
             result.Reasons.Add($"購入可能額が足りません（{balanceYen.Value:#,0}円 < {total:#,0}円）")
@@ -125,7 +125,7 @@ Public NotInheritable Class PurchaseGuard
         If Not r.Reasons.Contains(reason) Then r.Reasons.Add(reason)
     End Sub
 
-    ''' <summary>買い目の形式チェック（仕様 10-2. 買い目の種類）。
+    ''' <summary>買い目の形式チェック。
     ''' 1着: "1"。着順あり: "-"連結、着順なし: "="連結（昇順）の1桁数字列。
     ''' </summary>
     Public Shared Function IsValidCombination(bt As BetType, combination As String) As Boolean
