@@ -9,8 +9,8 @@ Namespace Results
         ''' <summary>
         ''' 当たった組番と、その買い目の払戻金（円）。同着なら複数。着順のない券種は艇番を並べ替えて比べる。
         ''' </summary>
-        Public Function Find(entry As LedgerEntry, result As RaceResult) As IReadOnlyList(Of (String, Integer))
-            Dim hits As New List(Of (String, Integer))
+        Public Function Find(entry As LedgerEntry, result As RaceResult) As IReadOnlyList(Of (Combination As String, PayoutYen As Integer))
+            Dim hits As New List(Of (Combination As String, PayoutYen As Integer))
             If entry Is Nothing OrElse result Is Nothing Then Return hits
             For Each combination In entry.Combinations
                 Dim mine = Boats(entry.BetType, combination)
