@@ -57,7 +57,7 @@ Friend NotInheritable Class BuyTicketForm
         Private Shared Function IsOn(b As ButtonBase) As Boolean
             Dim c = TryCast(b, CheckBox)
             If c IsNot Nothing Then Return c.Checked
-            Return (CType(b, RadioButton)).Checked
+            Return CType(b, RadioButton).Checked
         End Function
     End Class
 
@@ -367,8 +367,8 @@ Friend NotInheritable Class BuyTicketForm
     End Sub
 
     Private Function DescribeOrder(o As BetOrder) As String
-        Dim sticker As String = Nothing
-        If _pendingLabels.TryGetValue(o.OrderId, sticker) Then Return sticker
+        Dim storedLabel As String = Nothing
+        If _pendingLabels.TryGetValue(o.OrderId, storedLabel) Then Return storedLabel
         ' The notation describes the whole current selection. It is used only when that
         ' selection produced exactly this one order.
         If _currentNotation <> "" AndAlso _orders.Count = 1 AndAlso Object.ReferenceEquals(_orders(0), o) Then
@@ -409,8 +409,8 @@ Friend NotInheritable Class BuyTicketForm
             _betTypeChoice.SelectIndex(_betTypeChoice.IndexOf(bt))
             _building = False
             OnBetTypeChanged()
-            Dim specificIndex = _methodChoice.IndexOf(BetMethod.Normal)
-            If specificIndex >= 0 Then _methodChoice.SelectIndex(specificIndex)
+            Dim normalIndex = _methodChoice.IndexOf(BetMethod.Normal)
+            If normalIndex >= 0 Then _methodChoice.SelectIndex(normalIndex)
         End If
 
         ' Combinations already in the text box or in pending orders of the same type are
@@ -440,10 +440,9 @@ Friend NotInheritable Class BuyTicketForm
         If appended.Count = 0 Then
             Return $"{typeName} {String.Join(" ", parsed)} は、すでに舟券の画面に入っています。"
         End If
-        Dim message = $"{typeName} {String.Join(" ", appended)} を舟券の画面に入れました（{appended.Count}点）。" &
+        Return $"{typeName} {String.Join(" ", appended)} を舟券の画面に入れました（{appended.Count}点）。" &
                If(duplicates > 0, $"すでに入っていた{duplicates}点は足していません。", "") &
                switchNote
-        Return message
     End Function
 
     Private Sub ClearPendingList()
@@ -512,7 +511,7 @@ Friend NotInheritable Class BuyTicketForm
 
     Private ReadOnly Property SelectedMethod As BetMethod
         Get
-            ' Falls back to Specific while no method button is selected.
+            ' Falls back to Normal while no method button is selected.
             Return If(_methodChoice.HasSelection, _methodChoice.SelectedValue, BetMethod.Normal)
         End Get
     End Property
@@ -597,13 +596,13 @@ Friend NotInheritable Class BuyTicketForm
                 End If
 
             Case BetMethod.Formation
-                Dim label = BetSelection.FormationLabels(bt)
+                Dim labels = BetSelection.FormationLabels(bt)
                 _hint.Text = If(BetTypeInfo.IsOrdered(bt),
                                 "着ごとに艇を押します（何艇でも）。「全」でその着の6艇すべてを選びます（もう一度押すと外します）。同じ艇が2つの着に入る並びは自動で除きます。1点だけ買うときは、着ごとに1艇ずつ押します。",
                                 "組ごとに艇を押し、各組から1艇ずつ取った組み合わせを買います（着順なし。同じ組み合わせは1点にまとめます）。「全」でその組の6艇すべてを選びます（もう一度押すと外します）。") &
                     $"例：{FormationExample(bt)}"
                 For i = 0 To boats - 1
-                    AddRow(RowRole.Group, i, 0, label(i), radio:=False)
+                    AddRow(RowRole.Group, i, 0, labels(i), radio:=False)
                 Next
 
             Case BetMethod.Wheel
@@ -990,8 +989,8 @@ Friend NotInheritable Class BuyTicketForm
         ' 700 yen.
         Dim total = expanded.Sum(Function(c) sel.AmountOf(c, unit))
 
-        Dim payouts As New List(Of Double)
-        Dim lows As New List(Of Double)
+        Dim lowPayouts As New List(Of Double)
+        Dim highPayouts As New List(Of Double)
         Dim shortfalls As Integer = 0
         ' The grid is rebuilt only when the list of combinations changes. Otherwise cells are
         ' updated in place, so the scroll position and selection survive refreshes.
@@ -1008,7 +1007,7 @@ Friend NotInheritable Class BuyTicketForm
             Dim combo = expanded(r)
             Dim amount = sel.AmountOf(combo, unit)
             Dim oddsText = "-", popText = "-", payoutText = "-"
-            Dim row_color As Color = _preview.DefaultCellStyle.ForeColor
+            Dim rowColor As Color = _preview.DefaultCellStyle.ForeColor
             Dim value As OddsValue = Nothing
             ' Only combinations with available odds count toward payouts, the shortfall count
             ' and popularity. The others keep "-" and are reported as "オッズなし" in the payout
@@ -1018,17 +1017,17 @@ Friend NotInheritable Class BuyTicketForm
                 Dim lo = Payout(value.Low, amount)
                 Dim hi = Payout(value.High, amount)
                 payoutText = If(value.IsRange, $"{lo:#,0}〜{hi:#,0}円", $"{lo:#,0}円")
-                ' payouts collects each row's lower payout and lows collects its upper payout.
+                ' lowPayouts collects each row's lower payout and highPayouts its upper payout.
                 ' The payout line shows the smallest of the first against the largest of the
                 ' second.
-                payouts.Add(lo)
-                lows.Add(hi)
+                lowPayouts.Add(lo)
+                highPayouts.Add(hi)
                 ' A shortfall means the lower payout is below the stake for the whole set, not
                 ' just this row. For example, 10 combinations at 100 yen total 1,000 yen, so
                 ' odds of 8.0 pay 800 yen and the row is marked amber.
                 If lo < total Then
                     shortfalls += 1
-                    row_color = Theme.AmberColor
+                    rowColor = Theme.AmberColor
                 End If
                 Dim pop As Integer
                 If popularity.TryGetValue(combo, pop) Then popText = $"{pop}番"
@@ -1038,7 +1037,7 @@ Friend NotInheritable Class BuyTicketForm
                 .Cells("odds").Value = oddsText
                 .Cells("pop").Value = popText
                 .Cells("payout").Value = payoutText
-                .Cells("payout").Style.ForeColor = row_color
+                .Cells("payout").Style.ForeColor = rowColor
             End With
         Next
         _preview.ResumeLayout()
@@ -1063,14 +1062,14 @@ Friend NotInheritable Class BuyTicketForm
             Dim timeText = If(snapshot.State = OddsPageState.Final,
                               "締切時オッズ", $"{snapshot.FetchedAt:HH:mm:ss} 取得のオッズ")
             Dim line = $"的中時の払戻（{timeText}）: "
-            If payouts.Count = 0 Then
+            If lowPayouts.Count = 0 Then
                 line &= "オッズなし"
-            ElseIf payouts.Min() = lows.Max() Then
-                line &= $"{payouts.Min():#,0}円  /  合計 {total:#,0}円"
+            ElseIf lowPayouts.Min() = highPayouts.Max() Then
+                line &= $"{lowPayouts.Min():#,0}円  /  合計 {total:#,0}円"
             Else
-                line &= $"{payouts.Min():#,0}〜{lows.Max():#,0}円  /  合計 {total:#,0}円"
+                line &= $"{lowPayouts.Min():#,0}〜{highPayouts.Max():#,0}円  /  合計 {total:#,0}円"
             End If
-            If payouts.Count < expanded.Count Then line &= $"  ※ {expanded.Count - payouts.Count}点はオッズなし"
+            If lowPayouts.Count < expanded.Count Then line &= $"  ※ {expanded.Count - lowPayouts.Count}点はオッズなし"
             If shortfalls > 0 Then
                 line &= $"  ※ {shortfalls}点は当たっても合計額を下回ります（トリガミ）"
                 _payoutLine.ForeColor = Theme.AmberColor
@@ -1131,8 +1130,7 @@ Friend NotInheritable Class BuyTicketForm
                 String.Join("、", entries.Select(Function(e) $"{BetTypeInfo.DisplayName(e.BetType)} {e.Combinations.Count}点×{e.UnitYen:#,0}円・{StatusName(e.Status)}")) &
                 "）"
         End If
-        Dim ledgerText = recordItem
-        ledgerText &= $"   記録先: {_ledger.FilePath(_raceKey.RaceDate)}"
+        Dim ledgerText = $"{recordItem}   記録先: {_ledger.FilePath(_raceKey.RaceDate)}"
 
         If _ledgerLine.Text <> ledgerText Then _ledgerLine.Text = ledgerText
     End Sub
@@ -1198,7 +1196,7 @@ Friend NotInheritable Class BuyTicketForm
         If orders.Count = 0 Then Return
         Dim actionName = If(_purchase.Mode = VoteMode.PrepareOnly, "テレボートに入力", "テレボートで投票")
 
-        ' Confirmation is asked only in Vote mode, and Cancel is the default button.
+        ' Confirmation is asked only in Submit mode, and Cancel is the default button.
         If _purchase.Mode = VoteMode.Submit Then
             Dim totalCount = orders.Sum(Function(o) o.Combinations.Count)
             Dim totalYen = orders.Sum(Function(o) o.TotalYenLong)
@@ -1231,7 +1229,7 @@ Friend NotInheritable Class BuyTicketForm
             ' Only the first entry's status decides the outcome shown for the whole batch.
             Dim status = entries(0).Status, message = entries(0).Message
             Select Case status
-                ' Failed and Verified keep the list and inputs so the same orders can be tried
+                ' Failed and DryRun keep the list and inputs so the same orders can be tried
                 ' again.
                 Case LedgerStatus.Failed
                     MessageBox.Show(Me, $"{_raceKey.DisplayName}" & Environment.NewLine &

@@ -222,8 +222,8 @@ Friend NotInheritable Class LivePanel
     ''' <summary>会場コンボの中身を差し替える。中身が同じときと、
     ''' コンボを開いているときは何もしない。</summary>
     Public Sub SetVenues(venues As IReadOnlyList(Of KeyValuePair(Of Integer, String)))
-        Dim codes = New Integer() {0}.Concat(venues.[Select](Function(v) v.Key)).ToList()
-        Dim labels = New String() {NoVenueText}.Concat(venues.[Select](Function(v) v.Value)).ToList()
+        Dim codes = New Integer() {0}.Concat(venues.Select(Function(v) v.Key)).ToList()
+        Dim labels = New String() {NoVenueText}.Concat(venues.Select(Function(v) v.Value)).ToList()
         ' Unchanged data returns early, so the selection is not reset.
         If codes.SequenceEqual(_venueCodes) AndAlso labels.SequenceEqual(_venueBox.Items.Cast(Of String)()) Then Return
         ' Rebuilding while the list is open would close it. A later call with the same data

@@ -1241,9 +1241,9 @@ Partial Friend NotInheritable Class MainForm
             Where(Function(r) _settings.Monitor.IsVenueEnabled(r.Key.Jcd)).ToList()
         Dim plan = LiveFollow.Plan(races, now)   ' 上＝次の締切の場 / 下＝その前に映していた場
         ' 入れ替え中に上下どちらかが空いたり、上に映す予定のレースが変わったら、入れ替えを解く。
-        If _liveSwappedAt IsNot Nothing AndAlso (plan.Item1 Is Nothing OrElse plan.Item2 Is Nothing OrElse plan.Item1.Key <> _liveSwappedAt.Value) Then _liveSwappedAt = Nothing
-        Dim topRace = If(_liveSwappedAt Is Nothing, plan.Item1, plan.Item2)   ' 入れ替え中は位置を逆にする
-        Dim bottomRace = If(_liveSwappedAt Is Nothing, plan.Item2, plan.Item1)
+        If _liveSwappedAt IsNot Nothing AndAlso (plan.current Is Nothing OrElse plan.backup Is Nothing OrElse plan.current.Key <> _liveSwappedAt.Value) Then _liveSwappedAt = Nothing
+        Dim topRace = If(_liveSwappedAt Is Nothing, plan.current, plan.backup)   ' 入れ替え中は位置を逆にする
+        Dim bottomRace = If(_liveSwappedAt Is Nothing, plan.backup, plan.current)
         ' Venue code 0 stands for an empty panel in both arguments.
         KeepLiveStreams(If(topRace Is Nothing, 0, topRace.Key.Jcd), If(bottomRace Is Nothing, 0, bottomRace.Key.Jcd))
         Dim changed As Boolean
@@ -1320,7 +1320,7 @@ Partial Friend NotInheritable Class MainForm
         If _autoLive.Checked Then
             ' This uses the same enabled-venue filter as UpdateLiveAuto, so the remembered key
             ' matches the plan that will actually be drawn.
-            Dim preview = LiveFollow.Plan(_monitor.GetRaces().Where(Function(r) _settings.Monitor.IsVenueEnabled(r.Key.Jcd)), now).Item1   ' 自動では、いま上に来るレースを覚えて上下を逆にする（もう一度押すと戻す）
+            Dim preview = LiveFollow.Plan(_monitor.GetRaces().Where(Function(r) _settings.Monitor.IsVenueEnabled(r.Key.Jcd)), now).current   ' 自動では、いま上に来るレースを覚えて上下を逆にする（もう一度押すと戻す）
             ' Pressing swap again while swapped clears the key, which toggles back. With no
             ' planned race there is nothing to swap.
             _liveSwappedAt = If(_liveSwappedAt Is Nothing AndAlso preview IsNot Nothing, New RaceKey?(preview.Key), Nothing)
@@ -1448,7 +1448,7 @@ Partial Friend NotInheritable Class MainForm
         ' stays empty and hit stays False.
         Dim winning = result?.Payouts.FirstOrDefault(Function(p) p.BetType = BetType.Trifecta)?.Combination
         If Not String.IsNullOrEmpty(winning) Then
-            Dim hits = entries.SelectMany(Function(e) BetHits.Find(e, result).Select(Function(h) $"{BetTypeInfo.DisplayName(e.BetType)} {h.Item1} 払戻 {h.Item2:#,0}円")).ToList()
+            Dim hits = entries.SelectMany(Function(e) BetHits.Find(e, result).Select(Function(h) $"{BetTypeInfo.DisplayName(e.BetType)} {h.Combination} 払戻 {h.PayoutYen:#,0}円")).ToList()
             hit = hits.Count > 0
             ' 払戻の詳細がまだなら、3連単だけの購入のときに限って「はずれ」と言い切る。
             Dim settled = If(Not result.IsDetailed, entries.All(Function(e) e.BetType = BetType.Trifecta), True)
@@ -1570,9 +1570,9 @@ Partial Friend NotInheritable Class MainForm
             Dim inProgress = races.Where(Function(r) r.Key.Jcd = jcd AndAlso r.Deadline > now AndAlso
                                                      r.Status <> RaceSaleStatus.Closed).OrderBy(Function(r) r.Deadline).FirstOrDefault()
             Dim grade = If(venue.Grade = "" OrElse venue.Grade = "一般", "", " " & venue.Grade)
-            Dim day = If(venue.TimeZoneLabel = "", "", $"（{venue.TimeZoneLabel}）")
+            Dim timeZone = If(venue.TimeZoneLabel = "", "", $"（{venue.TimeZoneLabel}）")
             Dim note = If(inProgress Is Nothing, "本日終了・リプレイ", $"次 {inProgress.Key.RaceNo}R {inProgress.Deadline:HH:mm}")
-            Theme.AddMenuItem(_liveMenu, $"{venue.Name}{grade}{day}", Sub() OpenLive(jcd), note, True)
+            Theme.AddMenuItem(_liveMenu, $"{venue.Name}{grade}{timeZone}", Sub() OpenLive(jcd), note, True)
         Next
         _liveMenu.Show(_liveButton, New Point(0, _liveButton.Height))
     End Sub

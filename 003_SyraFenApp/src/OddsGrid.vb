@@ -28,9 +28,9 @@ Friend NotInheritable Class OddsGrid
         MultiSelect = True
         AllowUserToResizeRows = False
         RowTemplate.Height = 26
-        For Each c In {("人気", 54), ("組番", 110), ("オッズ", 96), ("前回比", 80), ("5分前比", 80), ("開始比", 80), ("下落TOP", 80)}
-            Dim col As New DataGridViewTextBoxColumn With {.HeaderText = c.Item1, .Width = c.Item2, .SortMode = DataGridViewColumnSortMode.NotSortable}
-            col.DefaultCellStyle.Alignment = If(c.Item1 = "組番", DataGridViewContentAlignment.MiddleLeft, DataGridViewContentAlignment.MiddleRight)
+        For Each c As (Header As String, Width As Integer) In {("人気", 54), ("組番", 110), ("オッズ", 96), ("前回比", 80), ("5分前比", 80), ("開始比", 80), ("下落TOP", 80)}
+            Dim col As New DataGridViewTextBoxColumn With {.HeaderText = c.Header, .Width = c.Width, .SortMode = DataGridViewColumnSortMode.NotSortable}
+            col.DefaultCellStyle.Alignment = If(c.Header = "組番", DataGridViewContentAlignment.MiddleLeft, DataGridViewContentAlignment.MiddleRight)
             Columns.Add(col)
         Next
         Columns(ColOdds).DefaultCellStyle.Font = Theme.MonoFontBold

@@ -5,10 +5,10 @@ Imports SyraFen.Core.Models
 Imports SyraFen.Core.Purchase
 Imports SyraFen.Teleboat
 
-''' <summary>購入記録（[方針D]）—— 日付の帳簿 ＋ 実際の契約一覧の二部からなる「自動運転の監視盤」（[判断31][判断34][判断36][判断40]）。
+''' <summary>購入記録 —— 日付の帳簿 ＋ 実際の契約一覧の二部からなる「自動運転の監視盤」。
 ''' 上段=このアプリの帳簿、下段=テレボートの契約一覧そのもの。
 ''' 両者を見比べて「自動運転が何をしたか／してくれたか」を確かめる。下段は副作用ゼロ（照会のみ）。
-''' 取得時だけブラウザを開き、終わったら閉じる（= その間テレボートにログインできるのは一人）[判断41]。</summary>
+''' 取得時だけブラウザを開き、終わったら閉じる（= その間テレボートにログインできるのは一人）。</summary>
 Friend NotInheritable Class PurchaseHistoryForm
     Inherits Form
 
@@ -82,9 +82,9 @@ Friend NotInheritable Class PurchaseHistoryForm
         AddHandler refresh.Click, Sub() Rebuild()
         header.Controls.AddRange(New Control() {title, _datePicker, refresh})
 
-        Me._split.Dock = DockStyle.Fill
-        Me._split.Orientation = Orientation.Horizontal
-        Me._split.SplitterWidth = 6
+        _split.Dock = DockStyle.Fill
+        _split.Orientation = Orientation.Horizontal
+        _split.SplitterWidth = 6
         _split.BackColor = Theme.BorderColor
         _split.Panel1.BackColor = BackColor
         _split.Panel2.BackColor = BackColor
@@ -267,12 +267,12 @@ Friend NotInheritable Class PurchaseHistoryForm
         ' only when nonzero.
         Dim placed = entries.Where(Function(e) e.Status = LedgerStatus.Confirmed).ToList()
         Dim review = entries.Where(Function(e) e.Status = LedgerStatus.Unknown).ToList()
-        Dim freeze = entries.Where(Function(e) e.Status = LedgerStatus.Prepared).ToList()
-        Dim parts2 As New List(Of String)
-        parts2.Add($"成立: {placed.Count}件 計 {placed.Sum(Function(e) e.TotalYen):#,0}円")
-        If review.Count > 0 Then parts2.Add($"要確認: {review.Count}件 計 {review.Sum(Function(e) e.TotalYen):#,0}円")
-        If freeze.Count > 0 Then parts2.Add($"入力のみ: {freeze.Count}件 計 {freeze.Sum(Function(e) e.TotalYen):#,0}円")
-        _summary.Text = String.Join("　", parts2) & "（実際に買った分は、下のテレボートの契約一覧で確かめられます）"
+        Dim prepared = entries.Where(Function(e) e.Status = LedgerStatus.Prepared).ToList()
+        Dim totals As New List(Of String)
+        totals.Add($"成立: {placed.Count}件 計 {placed.Sum(Function(e) e.TotalYen):#,0}円")
+        If review.Count > 0 Then totals.Add($"要確認: {review.Count}件 計 {review.Sum(Function(e) e.TotalYen):#,0}円")
+        If prepared.Count > 0 Then totals.Add($"入力のみ: {prepared.Count}件 計 {prepared.Sum(Function(e) e.TotalYen):#,0}円")
+        _summary.Text = String.Join("　", totals) & "（実際に買った分は、下のテレボートの契約一覧で確かめられます）"
     End Sub
 
     Private Sub OnContractCellFormatting(sender As Object, e As DataGridViewCellFormattingEventArgs)
@@ -402,7 +402,7 @@ Friend NotInheritable Class PurchaseHistoryForm
     End Function
 
     ''' <summary>下段（テレボートの契約一覧）の取得＝ログインしてブラウザを一度開き、一覧を取り、ブラウザを閉じる。
-    ''' 終わったら必ず閉じる（= その間テレボートにログインできるのは一人）[判断41]。読み取りのみ（副作用ゼロ）。</summary>
+    ''' 終わったら必ず閉じる（= その間テレボートにログインできるのは一人）。読み取りのみ（副作用ゼロ）。</summary>
     Private Async Function FetchContractsAsync() As Task
         ' This guards against overlap between the OnShown fetch and button clicks. The button
         ' is also disabled for the duration.

@@ -136,7 +136,7 @@ Partial Friend NotInheritable Class ResultsForm
         _grid.MultiSelect = False
         _grid.RowTemplate.Height = 28
 
-        Dim columns() = {
+        Dim columns As (Header As String, Width As Integer, IsYen As Boolean, Align As DataGridViewContentAlignment)() = {
             ("場", 78, False, DataGridViewContentAlignment.MiddleLeft),
             ("R", 40, False, DataGridViewContentAlignment.MiddleRight),
             ("着順", 104, False, DataGridViewContentAlignment.MiddleLeft),
@@ -155,10 +155,10 @@ Partial Friend NotInheritable Class ResultsForm
             ("備考", 120, False, DataGridViewContentAlignment.MiddleLeft)
         }
         For Each c In columns
-            Dim column As New DataGridViewTextBoxColumn With {.HeaderText = c.Item1, .Width = c.Item2, .SortMode = DataGridViewColumnSortMode.Automatic}
-            column.DefaultCellStyle.Alignment = c.Item4
-            column.HeaderCell.Style.Alignment = c.Item4
-            If c.Item3 Then
+            Dim column As New DataGridViewTextBoxColumn With {.HeaderText = c.Header, .Width = c.Width, .SortMode = DataGridViewColumnSortMode.Automatic}
+            column.DefaultCellStyle.Alignment = c.Align
+            column.HeaderCell.Style.Alignment = c.Align
+            If c.IsYen Then
                 column.ValueType = GetType(Integer)
                 column.DefaultCellStyle.Format = "¥#,0"
                 column.DefaultCellStyle.Font = Theme.MonoFont
@@ -294,8 +294,8 @@ Partial Friend NotInheritable Class ResultsForm
         For Each jcd In ordered
             ' Venues known only from results have no entry in the programme, so they get no
             ' grade suffix.
-            Dim day2 = dayVenues.FirstOrDefault(Function(x) x.Jcd = jcd)
-            Dim suffix = If(day2 Is Nothing OrElse day2.Grade = "" OrElse day2.Grade = "一般", "", " " & day2.Grade)
+            Dim programmeVenue = dayVenues.FirstOrDefault(Function(x) x.Jcd = jcd)
+            Dim suffix = If(programmeVenue Is Nothing OrElse programmeVenue.Grade = "" OrElse programmeVenue.Grade = "一般", "", " " & programmeVenue.Grade)
             Dim cb As New CheckBox With {
                 .Text = VenueCatalog.VenueName(jcd) & suffix, .Tag = jcd, .Appearance = Appearance.Button,
                 .FlatStyle = FlatStyle.Flat, .Size = New Size(84, 28), .TextAlign = ContentAlignment.MiddleCenter,
@@ -362,8 +362,8 @@ Partial Friend NotInheritable Class ResultsForm
         ' Sort column, selection and scroll position are saved before Rows.Clear, because
         ' clearing resets all three.
         Dim sortColumn = _grid.SortedColumn
-        Dim sortDirection = CType(If(_grid.SortOrder = SortOrder.Descending, ListSortDirection.Descending,
-                                     ListSortDirection.Ascending), ListSortDirection)
+        Dim sortDirection = If(_grid.SortOrder = SortOrder.Descending, ListSortDirection.Descending,
+                               ListSortDirection.Ascending)
         Dim selected = _userSelected
         Dim firstIndex = _grid.FirstDisplayedScrollingRowIndex
 
@@ -380,16 +380,16 @@ Partial Friend NotInheritable Class ResultsForm
             row.Cells(ColTechnique).Value = result.Technique
             row.Cells(ColWinner).Value = If(result.Winner?.Name, "")
 
-            SetPayout(row, ColTri, ColTriPop, result.PayoutOf(BetType.TRIFECTA))
-            SetPayout(row, ColTrio, ColTrioPop, result.PayoutOf(BetType.TRIO))
-            SetPayout(row, ColExa, ColExaPop, result.PayoutOf(BetType.EXACTA))
-            SetPayout(row, ColQui, ColQuiPop, result.PayoutOf(BetType.QUINELLA))
+            SetPayout(row, ColTri, ColTriPop, result.PayoutOf(BetType.Trifecta))
+            SetPayout(row, ColTrio, ColTrioPop, result.PayoutOf(BetType.Trio))
+            SetPayout(row, ColExa, ColExaPop, result.PayoutOf(BetType.Exacta))
+            SetPayout(row, ColQui, ColQuiPop, result.PayoutOf(BetType.Quinella))
             ' Win has no popularity column, and -1 skips it.
-            SetPayout(row, ColWin, -1, result.PayoutOf(BetType.WIN))
+            SetPayout(row, ColWin, -1, result.PayoutOf(BetType.Win))
 
             ' Place holds several payouts in one text cell, so it sorts as text, not by
             ' amount.
-            row.Cells(ColPlace).Value = String.Join(" / ", result.PayoutsOf(BetType.PLACE).
+            row.Cells(ColPlace).Value = String.Join(" / ", result.PayoutsOf(BetType.Place).
                                                     Select(Function(p) $"{p.Combination}:¥{p.PayoutYen:#,0}"))
 
             Dim notes As New List(Of String)
@@ -437,7 +437,7 @@ Partial Friend NotInheritable Class ResultsForm
             Return
         End If
         Dim withWinner = visible.Where(Function(r) r.Winner IsNot Nothing).ToList()
-        Dim tris = visible.Select(Function(r) r.PayoutOf(BetType.TRIFECTA)).
+        Dim tris = visible.Select(Function(r) r.PayoutOf(BetType.Trifecta)).
             Where(Function(p) p IsNot Nothing AndAlso p.PayoutYen > 0).ToList()
         Dim parts As New List(Of String) From {$"表示 {visible.Count} レース"}
         If withWinner.Count > 0 Then

@@ -57,7 +57,7 @@ Friend NotInheritable Class SettingsForm
                                                    watch.BackgroundPages.Remove(page)
                                                    If isOn Then watch.BackgroundPages.Add(page)
                                                End Sub
-            Dim pageName = String.Join("・", OddsPageInfo.Sections(page).Select(Function(x) BetTypeInfo.DisplayName(x.Item1)))
+            Dim pageName = String.Join("・", OddsPageInfo.Sections(page).Select(Function(x) BetTypeInfo.DisplayName(x.BetType)))
             Check(pageName, watch.BackgroundPages.Contains(page), worker)
         Next
 
