@@ -56,7 +56,7 @@ Namespace Boatrace
 
         Public Function LivePlayer(jcd As Integer) As String
             ' Guards the PlayerStadiums lookup, which has real entries only for 1 to 24.
-            If jcd < 1 OrElse jcd > 24 Then Throw New ArgumentOutOfRangeException(NameOf(jcd))
+            If jcd < 1 OrElse jcd > VenueCatalog.VenueCount Then Throw New ArgumentOutOfRangeException(NameOf(jcd))
             ' The stadium value is the two-digit jcd followed by the name, so jcd 3 gives
             ' 03edogawa.
             Return $"https://front.player.boatrace-cdn.jp/player/live?service=boatcast" &

@@ -63,8 +63,8 @@ Namespace Models
                 ' A dead heat or a missing finisher changes the count, so this falls back to the
                 ' trifecta combination, or to an empty string if there is none.
                 If top3.Count = 3 Then Return String.Join("-", top3)
-                Dim tan = PayoutOf(BetType.Trifecta)
-                Return If(tan Is Nothing, "", tan.Combination)
+                Dim trifecta = PayoutOf(BetType.Trifecta)
+                Return If(trifecta Is Nothing, "", trifecta.Combination)
             End Get
         End Property
 
