@@ -1389,7 +1389,7 @@ Partial Friend NotInheritable Class MainForm
         Dim width = _liveTop.ClientSize.Width - _liveTop.Padding.Horizontal
         ' Everything in the column that is not video, including both panels' bet lines. This is
         ' why a change in BetsHeight calls LayoutLive.
-        Dim fixedHeight = side.Padding.Vertical + _liveBar.Height + 22 + 64 + 2 * (30 + _liveTop.Padding.Vertical) + _liveTop.BetsHeight + _liveBottom.BetsHeight
+        Dim fixedHeight = side.Padding.Vertical + _liveBar.Height + 22 + 64 + 2 * (LivePanel.HeaderHeight + _liveTop.Padding.Vertical) + _liveTop.BetsHeight + _liveBottom.BetsHeight
         Dim openCount = {_liveTop, _liveBottom}.Where(Function(p) Not p.IsCollapsed).Count()
         ' Split the free height evenly between the open panels, capped at 16:9 of the width and
         ' never below 120. Example: width 600 gives a cap of 337; a side height of 900 with
