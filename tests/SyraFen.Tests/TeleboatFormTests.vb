@@ -23,6 +23,8 @@ Public Class TeleboatFormTests
             w.Form.BeginInvoke(New Action(Sub() Ui.Find(Of Button)(form).First(Function(b) b.Text = "保存").PerformClick()))
             Await Ui.AnswerMessageBoxAsync(DialogResult.OK)
             Assert.Equal(a.MemberNo, CredentialStore.Load().MemberNo)
+            ' The message box is gone a moment before the window enables its buttons again; a click before that is lost.
+            Assert.True(Await Ui.WaitFor(Function() Ui.Find(Of Button)(form).All(Function(b) b.Enabled), 10))
 
             press("自動入力でログイン")
             Assert.True(Await Ui.WaitFor(Function() status.Text.StartsWith("ログイン中です"), 60), Ui.Run(Function() status.Text))
