@@ -11,11 +11,11 @@ Namespace Models
         Public Property RaceDate As DateTime                  ' 開催日
         Public Property Title As String = ""                  ' 開催タイトル
         Public Property Grade As String = ""                  ' 一般 / G3 / SG 等
-        Public Property TimeZoneLabel As String = ""          ' TIME_ZONE_ICON ALT
-        Public Property Tags As List(Of String) = New List(Of String)   ' 開催種別タグ (ナイター 等)
+        Public Property TimeZoneLabel As String = ""          ' モーニング / ナイター 等
+        Public Property Tags As List(Of String) = New List(Of String)   ' 開催種別タグ (オールレディース 等)
         Public Property PeriodText As String = ""
         Public Property DayText As String = ""                ' 二日目 等
-        Public Property StatusText As String = ""           ' RACE_FINISHED / OPEN_COUNTDOWN_* etc.
+        Public Property StatusText As String = ""           ' 開催一覧に出る発売状況の文字列
         ''' <summary>
         ''' Derived from Jcd on every read; a code outside 1-24 gives a generated label, so the name
         ''' is never empty.
