@@ -49,8 +49,9 @@ Partial Public NotInheritable Class TeleboatBrowser
             })
         Catch timeoutEx As TimeoutException
             ' Only timeouts mean "vote screen not opened"; other Playwright errors propagate to
-            ' the caller.
-            Return Nothing
+            ' the caller. A popup that already shows the vote screen counts as opened: the wait
+            ' misses a navigation that lands while it is being set up.
+            If popup Is Nothing OrElse Not _voteScreenUrlRegex.IsMatch(popup.Url) Then Return Nothing
         End Try
         If sw.Elapsed.TotalSeconds >= 8 Then
             Log($"投票画面が開くまで {sw.Elapsed.TotalSeconds:0} 秒かかりました。", False)
