@@ -79,7 +79,8 @@ Public Class ResultsTests
             Ui.Run(Sub() picker.Value = StandIn.Today.AddDays(-3))
             Assert.True(Await StandIn.WaitUntil(Function() w.Part(Of ResultsService)("_results").PendingDetails(StandIn.Today.AddDays(-3)) > 0, 30))
             Ui.Run(Sub() picker.Value = StandIn.Today.AddDays(-1))
-            Assert.True(Await Ui.WaitFor(Function() grid.Rows.Count = 48, 90), "yesterday's 48 results")
+            ' The grid may still show the earlier day's 48 races until its next rebuild.
+            Assert.True(Await Ui.WaitFor(Function() grid.Rows.Count = 48 AndAlso CType(grid.Rows(0).Tag, RaceResult).Race.RaceDate = StandIn.Today.AddDays(-1), 90), "yesterday's 48 results")
             Assert.Contains("表示 48 レース", Ui.Run(Function() Ui.Field(Of Label)(form, "_summary").Text))
             Assert.Contains("最終更新", Ui.Run(Function() Ui.Field(Of Label)(form, "_status").Text))
 
