@@ -12,7 +12,8 @@ Public Class UpdateTests
             ' The window opened with nothing newer; now the server has 1.1.0 and the version is clicked.
             StandIn.Site.UpdateServer.Version = "1.1.0"
             Dim version = w.Part(Of ToolStripStatusLabel)("_statusVersion")
-            Ui.Run(Sub() version.PerformClick())
+            ' Posted, not run and waited for: a check that ends at once shows its box inside the click.
+            w.Form.BeginInvoke(New Action(Sub() version.PerformClick()))
             Await Ui.AnswerMessageBoxAsync(DialogResult.No)
             Assert.True(Await Ui.WaitFor(Function() version.Text.Contains("新しいバージョン 1.1.0"), 10))
             Assert.Contains("1.1.0 が公開されています", Ui.Run(Function() w.Part(Of TextBox)("_logBox").Text))
